@@ -86,7 +86,10 @@ Public Class CalibrationData
   Done
  End Enum
 
- Friend Const OUTPUT_PATH_BASE As String = "C:\QDLogs\ThermCal\"
+ ' C:\QDLogs\ThermCal\ on Windows; elsewhere QDLogs/ThermCal/ in the home folder, since a path
+ ' joined with "\" is one file name there.
+ Friend Shared ReadOnly OUTPUT_PATH_BASE As String = If(IO.Path.DirectorySeparatorChar = "\"c, "C:\QDLogs\ThermCal\", _
+  IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.UserProfile), "QDLogs", "ThermCal") & "/")
  Private DataFile As MultiVuDataFile
 
  ' define all the data file parameters
@@ -120,14 +123,14 @@ Public Class CalibrationData
   ' The timestamp has minute resolution, so two starts of the same unit within one minute share
   ' one directory.
   CalibrationStartTime = Now.ToString("yyyyMMdd-HHmm")
-  OutputPath = OUTPUT_PATH_BASE + CalibrationName + "_" + CalibrationStartTime + "\"
+  OutputPath = OUTPUT_PATH_BASE + CalibrationName + "_" + CalibrationStartTime + IO.Path.DirectorySeparatorChar
 
   If (Not System.IO.Directory.Exists(OutputPath)) Then
    System.IO.Directory.CreateDirectory(OutputPath)
   End If
 
   ' copy the XSL style sheet to a folder in the output directory.
-  Dim StyleSheetPath As String = OutputPath + "Style" + "\"
+  Dim StyleSheetPath As String = OutputPath + "Style" + IO.Path.DirectorySeparatorChar
 
   If (Not System.IO.Directory.Exists(StyleSheetPath)) Then
    System.IO.Directory.CreateDirectory(StyleSheetPath)

@@ -55,3 +55,21 @@ Class CanVar
         End Get
     End Property
 End Class
+
+''' <summary>
+''' A named list of CanVars. AddAndReturnCanVar hands back the new CanVar, so callers can keep it
+''' in a field.
+''' </summary>
+Class CanVarList
+    Protected SDOList As New Hashtable
+
+    Public Function AddAndReturnCanVar(ByVal SDOName As String, ByVal nodeid As Integer, ByVal index As Integer, ByVal subindex As Byte, ByVal CanVarType As TCanType, Optional ByVal CanAttr As TCanAttr = TCanAttr.WhoCares) As CanVar
+        Dim cv As New CanVar(nodeid, index, subindex, CanVarType, CanAttr)
+        SDOList.Add(SDOName, cv)
+        Return cv
+    End Function
+
+    Sub Clear()
+        SDOList.Clear()
+    End Sub
+End Class

@@ -100,6 +100,43 @@ Public Class MainFrm
         RunStateMachine()
     End Sub
 
+    ''' <summary>
+    ''' Runs the states until one of them ends the run by an exception. An abort puts the
+    ''' instrument in the safe state; a stop or any other error shows the error screen, which waits
+    ''' for Next. The application exits in every case.
+    ''' </summary>
+    Private Sub RunStateMachine()
+        Try
+            While True
+                ChooseState()
+            End While
+
+        Catch ex As AbortException
+            SetSafeState()
+
+        Catch ex As ExitException
+            'do nothing
+
+        Catch ex As Exception
+            If TypeOf ex Is StopException Or TypeOf ex Is Thermometer.ThermometerException Then
+                errorString = ex.Message
+            ElseIf TypeOf ex Is CANException Then
+                errorString = "CAN Error: " & ex.Message
+            Else
+                errorString = UnexpectedExceptionMessage(ex)
+            End If
+            WriteMessageToLog(errorString)
+            Try
+                ' Closing the window here is an abort request, which ends the error screen.
+                ErrorState()
+            Catch exAbort As AbortException
+            End Try
+
+        Finally
+            Application.Exit()
+        End Try
+    End Sub
+
     Private Sub MainForm_FormClosing(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
         ' A user close becomes an abort request, so it goes through the same confirmation and
         ' AbortException path. Other close reasons are not intercepted.
@@ -829,13 +866,13 @@ Public Class MainFrm
             Loop Until waitReached
 
             'Test for stability
-            isStable = IsStable(refThermStabilityMonitor, cd.TCal.StabilityCriterion_pct, "Ref")
+            isStable = Me.IsStable(refThermStabilityMonitor, cd.TCal.StabilityCriterion_pct, "Ref")
             If isStable And cd.CalTherm1.Enabled Then
-                isStable = IsStable(CT1StabilityMonitor, cd.TCal.StabilityCriterion_pct, cd.CalTherm1.SerialNumberInfo.SerialNumber)
+                isStable = Me.IsStable(CT1StabilityMonitor, cd.TCal.StabilityCriterion_pct, cd.CalTherm1.SerialNumberInfo.SerialNumber)
             End If
 
             If isStable And cd.CalTherm2.Enabled Then
-                isStable = IsStable(CT2StabilityMonitor, cd.TCal.StabilityCriterion_pct, cd.CalTherm2.SerialNumberInfo.SerialNumber)
+                isStable = Me.IsStable(CT2StabilityMonitor, cd.TCal.StabilityCriterion_pct, cd.CalTherm2.SerialNumberInfo.SerialNumber)
             End If
 
             ' A failing window resets the pair, so one unstable window after a stable one starts
@@ -1060,13 +1097,13 @@ Public Class MainFrm
             Loop Until waitReached
 
             'Test for stability
-            isStable = IsStable(refThermStabilityMonitor, cd.TVer.StabilityCriterion_pct, "Ref")
+            isStable = Me.IsStable(refThermStabilityMonitor, cd.TVer.StabilityCriterion_pct, "Ref")
             If isStable And cd.CalTherm1.Enabled Then
-                isStable = IsStable(CT1StabilityMonitor, cd.TVer.StabilityCriterion_pct, cd.CalTherm1.SerialNumberInfo.SerialNumber)
+                isStable = Me.IsStable(CT1StabilityMonitor, cd.TVer.StabilityCriterion_pct, cd.CalTherm1.SerialNumberInfo.SerialNumber)
             End If
 
             If isStable And cd.CalTherm2.Enabled Then
-                isStable = IsStable(CT2StabilityMonitor, cd.TVer.StabilityCriterion_pct, cd.CalTherm2.SerialNumberInfo.SerialNumber)
+                isStable = Me.IsStable(CT2StabilityMonitor, cd.TVer.StabilityCriterion_pct, cd.CalTherm2.SerialNumberInfo.SerialNumber)
             End If
 
             If isStable And isStableOnLastLoopPass Then
@@ -1416,13 +1453,13 @@ Public Class MainFrm
             Loop Until waitReached
 
             'Test for stability
-            isStable = IsStable(refThermStabilityMonitor, cd.MRCal.StabilityCriterion_pct, "Ref")
+            isStable = Me.IsStable(refThermStabilityMonitor, cd.MRCal.StabilityCriterion_pct, "Ref")
             If isStable And cd.CalTherm1.Enabled Then
-                isStable = IsStable(CT1StabilityMonitor, cd.MRCal.StabilityCriterion_pct, cd.CalTherm1.SerialNumberInfo.SerialNumber)
+                isStable = Me.IsStable(CT1StabilityMonitor, cd.MRCal.StabilityCriterion_pct, cd.CalTherm1.SerialNumberInfo.SerialNumber)
             End If
 
             If isStable And cd.CalTherm2.Enabled Then
-                isStable = IsStable(CT2StabilityMonitor, cd.MRCal.StabilityCriterion_pct, cd.CalTherm2.SerialNumberInfo.SerialNumber)
+                isStable = Me.IsStable(CT2StabilityMonitor, cd.MRCal.StabilityCriterion_pct, cd.CalTherm2.SerialNumberInfo.SerialNumber)
             End If
 
             If isStable And isStableOnLastLoopPass Then
@@ -1636,13 +1673,13 @@ Public Class MainFrm
             Loop Until waitReached
 
             'Test for stability
-            isStable = IsStable(refThermStabilityMonitor, cd.MRVer.StabilityCriterion_pct, "Ref")
+            isStable = Me.IsStable(refThermStabilityMonitor, cd.MRVer.StabilityCriterion_pct, "Ref")
             If isStable And cd.CalTherm1.Enabled Then
-                isStable = IsStable(CT1StabilityMonitor, cd.MRVer.StabilityCriterion_pct, cd.CalTherm1.SerialNumberInfo.SerialNumber)
+                isStable = Me.IsStable(CT1StabilityMonitor, cd.MRVer.StabilityCriterion_pct, cd.CalTherm1.SerialNumberInfo.SerialNumber)
             End If
 
             If isStable And cd.CalTherm2.Enabled Then
-                isStable = IsStable(CT2StabilityMonitor, cd.MRVer.StabilityCriterion_pct, cd.CalTherm2.SerialNumberInfo.SerialNumber)
+                isStable = Me.IsStable(CT2StabilityMonitor, cd.MRVer.StabilityCriterion_pct, cd.CalTherm2.SerialNumberInfo.SerialNumber)
             End If
 
             If isStable And isStableOnLastLoopPass Then
@@ -2372,6 +2409,7 @@ Public Class MainFrm
         Try
             cd = DirectCast(deSerializer.Deserialize(xmlTextReader), CalibrationData)
             cd.SetInternalVariables()
+            Me.Text = cd.GUISettings.WindowTitle
             If cd.SimulateAll Then
                 Me.Text = Me.Text & " **Simulating**"
             End If
@@ -2409,7 +2447,6 @@ Public Class MainFrm
 
         If ReadStateFromFile Then
             cd.StartFile = fileName
-            Me.Text = cd.GUISettings.WindowTitle
 
             'Set the state machine appropriately. Force the state machine into the PromptForIniFile
             'state
@@ -2459,14 +2496,14 @@ Public Class MainFrm
             .Filter = "XML Files (*.xml)|*.xml|All files (*.*)|*.*"
 
             If LastFolderOpened = "" Then
-                .InitialDirectory = "C:\QDLogs\ThermCal\"
+                .InitialDirectory = CalibrationData.OUTPUT_PATH_BASE
             Else
                 .InitialDirectory = LastFolderOpened
             End If
 
             If .ShowDialog() = Windows.Forms.DialogResult.OK Then
                 Dim s As String = .FileName
-                LastFolderOpened = Strings.Left(s, InStrRev(s, "\") - 1)
+                LastFolderOpened = Path.GetDirectoryName(s)
                 Return s
             Else
                 Return ""

@@ -21,7 +21,7 @@ Class MultiVuDataFile
 
 	ReadOnly Property Version() As Long
 		Get
-			Version = CLng(Split("$Rev: 34241 $", ": ")(1))
+			Version = CLng(Split("$Rev: 34241 $", " ")(1))
 		End Get
 	End Property
 
@@ -63,12 +63,12 @@ Class MultiVuDataFile
             ' Invalid characters are reported for the folder part first, then the file name, each
             ' listed once. Otherwise the original error is rethrown as a MultiVuFileException.
             If FilePathPart.IndexOfAny(Path.GetInvalidPathChars) <> -1 Then
-                Throw New MultiVuFileException(System.String.Format("File path ({0}) contains illegal characters ({1}).", FilePathPart, String.Join(" ", (From ch In FilePathPart.ToCharArray Where Path.GetInvalidPathChars.Contains(ch) Select ch.ToString).Distinct.ToArray)))
+                Throw New MultiVuFileException(System.String.Format("File path ({0}) contains illegal characters ({1}).", FilePathPart, String.Join(" ", (From ch In FilePathPart.ToCharArray Where Path.GetInvalidPathChars.Contains(ch) Select s = ch.ToString).Distinct.ToArray)))
             End If
 
             Dim FileNamePart As String = FileName.Substring(FileName.LastIndexOf("\") + 1)
             If FileNamePart.IndexOfAny(Path.GetInvalidFileNameChars) <> -1 Then
-                Throw New MultiVuFileException(System.String.Format("File name ({0}) contains illegal characters ({1}).", FileNamePart, String.Join(" ", (From ch In FileNamePart.ToCharArray Where Path.GetInvalidFileNameChars.Contains(ch) Select ch.ToString).Distinct.ToArray)))
+                Throw New MultiVuFileException(System.String.Format("File name ({0}) contains illegal characters ({1}).", FileNamePart, String.Join(" ", (From ch In FileNamePart.ToCharArray Where Path.GetInvalidFileNameChars.Contains(ch) Select s = ch.ToString).Distinct.ToArray)))
             End If
 
             Throw New MultiVuFileException(ex.Message)
@@ -589,4 +589,14 @@ Class MultiVuDataFile
 	End Sub
 #End Region
 
+End Class
+
+''' <summary>
+''' Raised for every data file failure in this file.
+''' </summary>
+Class MultiVuFileException
+    Inherits ApplicationException
+    Sub New(ByVal message As String)
+        MyBase.New(message)
+    End Sub
 End Class

@@ -6,7 +6,7 @@ Imports System.Data
 ''' A two-column (x, y) Double table kept sorted by x. It loads from and saves to .tab files and
 ''' exports a config string.
 ''' </summary>
-Class QDTable
+Public Class QDTable
   Implements IDisposable
 
 #Region "Private Declarations"
@@ -262,12 +262,12 @@ Class QDTable
   ''' </summary>
   Public Shared Function EmptyDataTableWithQDTableColumns() As DataTable
     Dim dtToSend As New DataTable
-    Dim dcRes1 As DataColumn
-    dcRes1 = New DataColumn()
+    Dim dcRes1 As System.Data.DataColumn
+    dcRes1 = New System.Data.DataColumn()
     dcRes1.DataType = System.Type.GetType("System.Double")
     dcRes1.ColumnName = "x"
     dtToSend.Columns.Add(dcRes1)
-    dcRes1 = New DataColumn()
+    dcRes1 = New System.Data.DataColumn()
     dcRes1.DataType = System.Type.GetType("System.Double")
     dcRes1.ColumnName = "y"
     dtToSend.Columns.Add(dcRes1)

@@ -204,7 +204,7 @@ Namespace QDSROM
                         For Each that As SROMKey In nextTableKeysQ
                             nextTableSROM.Add(that)
                         Next
-                        Dim nextTable As ThermCal.QDToolObjects.QDTable = SROMComm.readSROMTableFromKeyList(nextTableSROM)
+                        Dim nextTable As QDTable = SROMComm.readSROMTableFromKeyList(nextTableSROM)
                         ' If no table comes back, the section's keys are left as they were.
                         If Not IsNothing(nextTable) Then
 

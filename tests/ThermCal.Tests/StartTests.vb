@@ -1,0 +1,50 @@
+''' <summary>
+''' ThermCal's first screen, its menus and Abort.
+''' </summary>
+Public Class StartTests
+
+    Private Shared Function Start() As FormRunner
+        Dim r As New FormRunner(Function() New MainFrm)
+        r.WaitFor(Function() CType(r.Form, MainFrm).btnBrowse.Visible, "the ini prompt")
+        Return r
+    End Function
+
+    <Fact>
+    Public Sub ShowsTheIniPromptWithBrowse()
+        Dim r As FormRunner = Start()
+        Dim f As MainFrm = CType(r.Form, MainFrm)
+        Assert.Contains("ThermCal xml initialization file", r.Read(Function() f.tbMain.Text))
+        Assert.Equal("PromptForIniFile", r.Read(Function() f.tbState.Text))
+        r.Act(Sub() f.btnAbort.PerformClick())
+        r.ClickDialogButton("Abort?", "OK")
+        r.WaitClosed()
+    End Sub
+
+    <Fact>
+    Public Sub AbortCancelledGoesOnAndTheCloseBoxAsksAgain()
+        Dim r As FormRunner = Start()
+        Dim f As MainFrm = CType(r.Form, MainFrm)
+        r.Act(Sub() f.btnAbort.PerformClick())
+        r.ClickDialogButton("Abort?", "Cancel")
+        r.WaitFor(Function() f.btnBrowse.Visible, "the prompt again")
+        Assert.False(r.Closed.WaitOne(500))
+        r.Act(Sub() f.Close())
+        r.ClickDialogButton("Abort?", "OK")
+        r.WaitClosed()
+    End Sub
+
+    <Fact>
+    Public Sub HelpAndAboutOpenTheirWindows()
+        Dim r As FormRunner = Start()
+        Dim f As MainFrm = CType(r.Form, MainFrm)
+        r.Act(Sub() f.ThermCalHelpToolStripMenuItem1.PerformClick())
+        r.WaitFor(Function() Application.OpenForms.Cast(Of Form).Any(Function(x) x.Text = "ThermCal Help" And x.Visible), "the help window")
+        r.Act(Sub() f.AboutToolStripMenuItem.PerformClick())
+        r.WaitFor(Function() Application.OpenForms.Cast(Of Form).Any(Function(x) x.Text = "About ThermCal"), "the About box")
+        r.ClickDialogButton("About ThermCal", "OK")
+        r.Act(Sub() f.btnAbort.PerformClick())
+        r.ClickDialogButton("Abort?", "OK")
+        r.WaitClosed()
+    End Sub
+
+End Class
