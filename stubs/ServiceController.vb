@@ -1,7 +1,8 @@
 ' Stand-in for the Windows service manager (System.ServiceProcess.ServiceController; Mono's throws
 ' NotImplementedException). Every service starts Running; Stop and Start change its state, shared
 ' by all controllers of the same name in the process. With SERVICES_DENIED=1, Stop and Start throw
-' InvalidOperationException with an inner Win32Exception(5), access denied.
+' InvalidOperationException with an inner Win32Exception(5), access denied. With SERVICES_STOPPED=1
+' every service starts Stopped, as after the user has stopped them.
 
 Imports System.Collections.Generic
 
@@ -54,7 +55,9 @@ Namespace Global.System.ServiceProcess
         ''' </summary>
         Public Sub Refresh()
             SyncLock States
-                If Not States.TryGetValue(iName, iStatus) Then iStatus = ServiceControllerStatus.Running
+                If Not States.TryGetValue(iName, iStatus) Then
+                    iStatus = If(Environment.GetEnvironmentVariable("SERVICES_STOPPED") = "1", ServiceControllerStatus.Stopped, ServiceControllerStatus.Running)
+                End If
             End SyncLock
         End Sub
 

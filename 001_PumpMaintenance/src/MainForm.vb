@@ -80,6 +80,7 @@ Public Class MainForm
         rb2.Text = "Do not control"
         ' Selecting rb1 makes Control the default each time this step is shown.
         rb1.Select()
+        rb1.Checked = True
         gbRadio.Visible = True
         tbUpdate.Text = ""
 
@@ -155,7 +156,9 @@ Public Class MainForm
                             "- 7/16 inch wrench to remove nuts securing circulation pump" & vbCrLf & _
                             "- 11/16 wrench for VCO fitting on pump outlet")
         MyDoEvents()
-        WaitForBackOrNext()
+        ' Back goes to ChooseControl and skips StartWarming, which has no prompt and would send the
+        ' temperature and field commands again.
+        WaitForBackOrNext(StateIndexes.ChooseControl)
     End Sub
 
     Private Sub VerifyPumpVoltage()

@@ -124,6 +124,7 @@ Public Class MainForm
         ' Quick is preselected, so it is the default unless the user picks Full before pressing
         ' Next.
         rb1.Select()
+        rb1.Checked = True
         gbRadio.Visible = True
 
         tbUpdate.Text = ""

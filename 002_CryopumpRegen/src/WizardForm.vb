@@ -173,6 +173,14 @@ Public Class WizardForm
     End Sub
 
     ''' <summary>
+    ''' Runs the current state. Each wizard overrides it with its own states; the base form has
+    ''' none, so it ends the run.
+    ''' </summary>
+    Protected Overridable Sub ChooseState()
+        Throw New ExitException
+    End Sub
+
+    ''' <summary>
     ''' Shows the usual shape of a state. Buttons and text are set, then WaitForBackOrNext changes
     ''' state.
     ''' </summary>
@@ -209,6 +217,7 @@ Public Class WizardForm
         rb1.Text = normalOptionText
         rb2.Text = simulatingOptionText
         rb1.Select()
+        rb1.Checked = True
         gbRadio.Visible = True
         tbUpdate.Text = ""
 

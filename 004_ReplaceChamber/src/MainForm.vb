@@ -148,6 +148,7 @@ Public Class MainForm
         rb1.Text = "Control"
         rb2.Text = "Do not control"
         rb1.Select()
+        rb1.Checked = True
         gbRadio.Visible = True
         tbUpdate.Text = ""
         SetMainTextWithNext("Choose whether or not you want the wizard to warm the chamber and set the field to zero. If the system is malfunctioning (perhaps due to a broken thermometer), you may choose 'Do not control'. Otherwise it is recommended that you choose 'Control'." & vbNewLine & vbNewLine &

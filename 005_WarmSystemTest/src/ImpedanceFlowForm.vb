@@ -211,12 +211,12 @@ Public Class ImpedanceFlowForm
         Dim myform As Control
         Dim FileName As String
 
-        If Not Directory.Exists("c:\QDLogs\WarmSystemTest\") Then
-            Directory.CreateDirectory("c:\QDLogs\WarmSystemTest\")
+        If Not Directory.Exists(MainFrm.PDF_PATH_BASE) Then
+            Directory.CreateDirectory(MainFrm.PDF_PATH_BASE)
         End If
 
         ' The name has minute resolution, so two saves in the same minute use the same file name.
-        FileName = "c:\QDLogs\WarmSystemTest\" & "ImpedanceTest_" _
+        FileName = MainFrm.PDF_PATH_BASE & "ImpedanceTest_" _
                                     & Now.ToString("yyyyMMdd-HHmm") _
                                     & ".pdf"
 

@@ -23,7 +23,6 @@ Partial Public Class MainFrm
     ' receives or sends CAN messages.
 
     Public Const UTILITY_NODE_ID As Integer = 14 ' Node ID for cryostat utility board node
-    Public Const HIVACGAUGE_NODE_ID As Integer = 13 ' Node ID for Hivac iGauge node 
 
     ''' <summary>
     ''' Each Add takes a name, node ID, object index, subindex, data type and access. The direct
@@ -234,7 +233,6 @@ Partial Public Class MainFrm
 
 #End Region
 
-    Private Const LowHeaterSetpointWatts As Double = 0.02 'power setpoint to cracktorr heaters used for vent up process.
     Private Const VentUpPressureTorr As Double = 1000.0# 'pressure we expect when vent heaters
 
 
@@ -308,7 +306,7 @@ Partial Public Class MainFrm
             compressorState = CType(canUtility.ReadSDO(5, &H6600, 2, TCanType.S8), TCompressorStatus)
 
             trCompressor.Measured = CompressorStatusString(compressorState)
-            If compressorState = TCompressorStatus.Enabled Then
+            If compressorState = TCompressorStatus.OffNoError Then
                 trCompressor.Success = TriState.True
                 lastStatus = "Compressor test successful."
             ElseIf compressorState = TCompressorStatus.NoComm Then
@@ -353,9 +351,9 @@ Partial Public Class MainFrm
                 trCompressorCharge.Success = TriState.True
             Else
                 trCompressorCharge.Success = TriState.False
-                lblCompressorStatus.Text = "Compressor charge pressure incorrect."
+                lastStatus = "Compressor charge pressure incorrect."
                 ' The item is marked failed before this is thrown. Nothing here catches it, so it
-                ' leaves the method after Finally has re-enabled the controls.
+                ' leaves the method after Finally has re-enabled the controls and shown lastStatus.
                 Throw New TestFailedException()
             End If
 

@@ -4,7 +4,6 @@ Partial Public Class MainFrm
     Inherits System.Windows.Forms.Form
 
 #Region " Variable Declarations "
-    Private Const ChamberPumpTimeoutSec As Double = 120
 
 #End Region
 

@@ -563,6 +563,9 @@ Partial Public Class MainFrm
 
         End Try
         btnRunAll.Enabled = True
+        ' Closed during a test: Mono's DoEvents drops the quit message (.NET posts it again) and
+        ' posts none to a closed main form, so the program's message loop is ended here.
+        If Me.IsDisposed Then My.Application.ApplicationContext.MainForm = Nothing : Application.ExitThread()
     End Sub
 
     'this function will get all of the serial numbers and put them into labels on the UI
@@ -637,12 +640,17 @@ Partial Public Class MainFrm
     End Sub
 
 
+    ' c:\QDLogs\WarmSystemTest\ on Windows; elsewhere QDLogs/WarmSystemTest/ in the home folder, since
+    ' a path joined with "\" is one file name there.
+    Friend Shared ReadOnly PDF_PATH_BASE As String = If(IO.Path.DirectorySeparatorChar = "\"c, "c:\QDLogs\WarmSystemTest\",
+        IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.UserProfile), "QDLogs", "WarmSystemTest") & "/")
+
     Private Sub SaveMainFormAsPdf()
-        If Not IO.Directory.Exists("c:\QDLogs\WarmSystemTest\") Then
-            IO.Directory.CreateDirectory("c:\QDLogs\WarmSystemTest\")
+        If Not IO.Directory.Exists(PDF_PATH_BASE) Then
+            IO.Directory.CreateDirectory(PDF_PATH_BASE)
         End If
         'Create a unique filename.
-        Dim FilePath As String = "c:\QDLogs\WarmSystemTest\" & "WarmSystemTest_" & Now.ToString("yyyyMMdd-HHmm") & ".pdf"
+        Dim FilePath As String = PDF_PATH_BASE & "WarmSystemTest_" & Now.ToString("yyyyMMdd-HHmm") & ".pdf"
 
         ' The label is set before the save call, so this text is on the form when
         ' Utils.SaveFormToPdf runs.

@@ -36,8 +36,6 @@ Partial Public Class MainFrm
     Private runMainLoopCirculationNotImpedanceFlowTest As Boolean = True
 
     'Tunable variables for tests
-    Private Const MinTemperature As Double = 285
-    Private Const MaxTemperature As Double = 305
     Private Const HeaterSetpointWatts As Double = 2
     ''' <summary>
     ''' This is 2 W / 100 = 0.02 W. The pot and impedance heater rows multiply it by 1000 so they
@@ -61,14 +59,13 @@ Partial Public Class MainFrm
     Private Const PumpDownTimeoutSec As Double = 5 * 60
     ''' <summary>
     ''' Shared, so other classes can read the vent-up threshold without a form instance. It returns
-    ''' the private constant declared below.
+    ''' the private constant declared in MainFrm.2.vb.
     ''' </summary>
     Public Shared ReadOnly Property VentUpPressureTorr1() As Double
         Get
             Return VentUpPressureTorr
         End Get
     End Property
-    Private Const VentUpPressureTorr As Double = 1000
     ''' <summary>
     ''' 180 s.
     ''' </summary>
@@ -87,7 +84,6 @@ Partial Public Class MainFrm
     ''' 600 s.
     ''' </summary>
     Private Const CasePumpTimeoutSec As Double = 10 * 60
-    Private Const CasePumpTargetPressureTorr As Double = 100
     Private Const CaseValveTestPressureTolPct As Double = 20
     ''' <summary>
     ''' 120 s.
@@ -141,11 +137,6 @@ Partial Public Class MainFrm
         "Simple fixes: " + vbCrLf + _
         "Check helium supply hose connected to 'SUPPLY' on cabinet" + vbCrLf + _
         "Check for valve open on helium bottle, regulator set to 15-20 psi, and regulator needle valve open" + vbCrLf + _
-        "Check CAN connections and restart USB-CAN Controller"
-    Private Const CircLoopTip As String = _
-        "Simple fixes: " + vbCrLf + _
-        "Check cable connected to mass flow controller on cryostat top plate" + vbCrLf + _
-        "Check cable connected to JQQ-6 on Cryostat Controller" + vbCrLf + _
         "Check CAN connections and restart USB-CAN Controller"
     Private Const EvacCaseChamberTip As String = _
         "Simple fixes: " + vbCrLf + _
