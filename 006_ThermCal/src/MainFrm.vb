@@ -320,7 +320,7 @@ Public Class MainFrm
         btnBrowse.Visible = True
         SetMainText("To start a calibration, press the 'Browse...' button and choose a ThermCal xml initialization file." & vbNewLine & vbNewLine _
                     & "To resume a previously aborted calibration, press the 'Browse...' button and select an xml file in " & vbNewLine _
-                    & "C:\QDLogs\ThermCal\.")
+                    & CalibrationData.OUTPUT_PATH_BASE & ".")
         MyDoEvents()
         WaitForBackOrNext()
 

@@ -14,6 +14,7 @@ Public Class StartTests
         Dim r As FormRunner = Start()
         Dim f As MainFrm = CType(r.Form, MainFrm)
         Assert.Contains("ThermCal xml initialization file", r.Read(Function() f.tbMain.Text))
+        Assert.Contains("select an xml file in " & vbNewLine & CalibrationData.OUTPUT_PATH_BASE & ".", r.Read(Function() f.tbMain.Text))
         Assert.Equal("PromptForIniFile", r.Read(Function() f.tbState.Text))
         r.Act(Sub() f.btnAbort.PerformClick())
         r.ClickDialogButton("Abort?", "OK")

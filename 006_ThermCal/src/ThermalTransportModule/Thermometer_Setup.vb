@@ -32,10 +32,10 @@ Partial Public Class Thermometer
             If MRTable Is Nothing Then Throw New ThermometerException("No MR table to send to the TCM for thermometer " & SerialNumberInfo.SerialNumber & ".")
             MRTable.WriteToModuleRAM(TCMID, TCMChannelNumber)
         End If
-        If setup.VerifyMRTableIsOff And TCM.MRTableActive(TCMChannelNumber) Then
+        If setup.VerifyMRTableIsOff AndAlso TCM.MRTableActive(TCMChannelNumber) Then
             Throw New ThermometerException("The MR table of thermometer " & SerialNumberInfo.SerialNumber & " is on, but it must be off.")
         End If
-        If setup.VerifyMRTableIsOn And Not TCM.MRTableActive(TCMChannelNumber) Then
+        If setup.VerifyMRTableIsOn AndAlso Not TCM.MRTableActive(TCMChannelNumber) Then
             Throw New ThermometerException("The MR table of thermometer " & SerialNumberInfo.SerialNumber & " is off, but it must be on.")
         End If
 
