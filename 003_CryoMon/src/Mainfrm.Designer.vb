@@ -761,7 +761,7 @@ Partial Class Mainfrm
         Me.lblStage1Pwr.BackColor = System.Drawing.Color.Transparent
         Me.lblStage1Pwr.Location = New System.Drawing.Point(352, 284)
         Me.lblStage1Pwr.Name = "lblStage1Pwr"
-        Me.lblStage1Pwr.Size = New System.Drawing.Size(64, 12)
+        Me.lblStage1Pwr.Size = New System.Drawing.Size(64, 13)
         Me.lblStage1Pwr.TabIndex = 35
         Me.lblStage1Pwr.Text = "00.00 W"
         Me.lblStage1Pwr.TextAlign = System.Drawing.ContentAlignment.MiddleRight

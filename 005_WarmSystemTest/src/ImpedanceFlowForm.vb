@@ -27,7 +27,7 @@ Public Class ImpedanceFlowForm
         Me.Icon = My.Resources.DynaCoolLine
 
         trImpedanceFlow.TestName = "Flow Rate (sccm)"
-        trImpedanceFlow.Expected = MainFrm.ExpectedTextUsingRange(0.30000000000000004, 0.7, "0.00")
+        trImpedanceFlow.Expected = MainFrm.ExpectedTextUsingRange(TypicalImpedanceFlowSCCM * (1.0 - (ImpedanceFlowTolPct / 100.0)), TypicalImpedanceFlowSCCM * (1.0 + (ImpedanceFlowTolPct / 100.0)), "0.00")
 
         Me.lblPdfSaved.Text = ""
 

@@ -79,7 +79,8 @@ Partial Public Class MainFrm
 
             'wait for its state to change to operational
             Call StartTimerForWaitingDuringTest(10)
-            While CanList.NamedItem("INITIALIZE_TEMPERATURE_CONTROL").CanValue <> 1
+            While CanList.NamedItem("INITIALIZE_TEMPERATURE_CONTROL").CanValue <> 1 And Not timedOut
+                Call MyDoEvents()
                 Threading.Thread.Sleep(100)
             End While
             'turn off the 10 second timeout on the timer
@@ -545,10 +546,15 @@ Partial Public Class MainFrm
                     ' Fixed order for run-all. A TestFailedException from any test skips the tests
                     ' after it. A test that only records failed readings lets the sequence
                     ' continue.
+                    ' An exit closes the window during a test, which then returns: that ends the run.
                     RunElectricalTest()
+                    If Me.IsDisposed Then Exit Try
                     RunChamberElectricalTest()
+                    If Me.IsDisposed Then Exit Try
                     RunCompressorTest()
+                    If Me.IsDisposed Then Exit Try
                     RunCirculationLoopTest()
+                    If Me.IsDisposed Then Exit Try
                     RunChamberGasTest()
                 End If
             End If
@@ -576,6 +582,8 @@ Partial Public Class MainFrm
         Dim q As QdCan = QdCan.Instance
 
         Dim sromIn As QDSROM = QDSROM.Instance
+        ' The SROM's 10 s ready limit is a Forms timer, which ticks only while messages are pumped.
+        sromIn.MyDoEventsMethod = AddressOf Application.DoEvents
 
         Try
             'try to get the cabinet SN

@@ -52,6 +52,8 @@ Public Class MainFrm
         Dim tmp As QdCan
         tmp = QdCan.Instance(False)
         tmp.numberOfAttempts = 5
+        ' The SROM's 10 s ready limit is a Forms timer, which ticks only while messages are pumped.
+        QDSROM.SROMComm.Instance().MyDoEventsMethod = AddressOf Application.DoEvents
 
         'Initialize the calibration data
         cd = New CalibrationData
@@ -310,15 +312,17 @@ Public Class MainFrm
     Private Sub PromptForIniFile()
         ' A file given on the command line is used once and then cleared. Going Back later shows
         ' the prompt instead of reloading it.
+        ' A file that can't be read leaves its error on the screen, with Browse.
+        Dim commandLineFileFailed As Boolean = False
         If IniFileFromCommandLine <> "" And File.Exists(IniFileFromCommandLine) Then
-            ReadStateFromFile(IniFileFromCommandLine)
+            commandLineFileFailed = Not ReadStateFromFile(IniFileFromCommandLine)
             IniFileFromCommandLine = ""
-            Return
+            If Not commandLineFileFailed Then Return
         End If
 
         DefaultGUISetup()
         btnBrowse.Visible = True
-        SetMainText("To start a calibration, press the 'Browse...' button and choose a ThermCal xml initialization file." & vbNewLine & vbNewLine _
+        If Not commandLineFileFailed Then SetMainText("To start a calibration, press the 'Browse...' button and choose a ThermCal xml initialization file." & vbNewLine & vbNewLine _
                     & "To resume a previously aborted calibration, press the 'Browse...' button and select an xml file in " & vbNewLine _
                     & CalibrationData.OUTPUT_PATH_BASE & ".")
         MyDoEvents()

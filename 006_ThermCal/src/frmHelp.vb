@@ -10,7 +10,7 @@ Public Class frmHelp
             & "magneto-resistance calibration and verification) and their set points." & vbNewLine & vbNewLine _
             & "Next goes on to the following step, Back returns to the previous one where that is allowed, and Abort " _
             & "stops the calibration after a confirmation." & vbNewLine & vbNewLine _
-            & "Output: each calibration writes a folder in C:\QDLogs\ThermCal\ with the data file, the log, the tables and " _
+            & "Output: each calibration writes a folder in " & CalibrationData.OUTPUT_PATH_BASE & " with the data file, the log, the tables and " _
             & "an xml state file for every set point." & vbNewLine & vbNewLine _
             & "Resuming: to continue an aborted calibration, press 'Browse...' and choose one of its xml state files."
         tbHelp.Select(0, 0)

@@ -31,10 +31,13 @@ Public Class FormRunner
     End Sub
 
     ''' <summary>
-    ''' Runs f on the form's thread and returns its result.
+    ''' Runs f on the form's thread and returns its result; fails when the thread pumps no messages
+    ''' for 60 s.
     ''' </summary>
     Public Function Read(Of T)(ByVal f As Func(Of T)) As T
-        Return CType(Form.Invoke(f), T)
+        Dim pending As IAsyncResult = Form.BeginInvoke(f)
+        If Not pending.AsyncWaitHandle.WaitOne(60000) Then Throw New TimeoutException("The form's thread does not answer.")
+        Return CType(Form.EndInvoke(pending), T)
     End Function
 
     ''' <summary>

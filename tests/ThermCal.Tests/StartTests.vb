@@ -21,6 +21,25 @@ Public Class StartTests
         r.WaitClosed()
     End Sub
 
+    ''' <summary>
+    ''' An ini given with -IniFile: that does not read keeps its error on the screen, with Browse.
+    ''' </summary>
+    <Fact>
+    Public Sub AnIniFromTheCommandLineThatDoesNotReadKeepsItsError()
+        Dim ini As String = WriteIni(NewFolder(), "number.xml", "<SetPointTimeout_sec>3 hours</SetPointTimeout_sec>")
+        Dim r As New FormRunner(Function()
+                                    Dim m As New MainFrm
+                                    ' What Load takes from the command line's -IniFile:
+                                    GetType(MainFrm).GetField("IniFileFromCommandLine", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).SetValue(m, ini)
+                                    Return m
+                                End Function)
+        Dim f As MainFrm = CType(r.Form, MainFrm)
+        r.WaitFor(Function() f.btnBrowse.Visible, "Browse")
+        Assert.Contains("number.xml" & vbNewLine & vbNewLine & "Formatting error near line number 3.", r.Read(Function() f.tbMain.Text))
+        Assert.Equal("PromptForIniFile", r.Read(Function() f.tbState.Text))
+        AbortAndClose(r)
+    End Sub
+
     <Fact>
     Public Sub AbortCancelledGoesOnAndTheCloseBoxAsksAgain()
         Dim r As FormRunner = Start()

@@ -165,23 +165,54 @@ Public Class BenchTests
     End Sub
 
     ''' <summary>
-    ''' File > Exit during a test closes the window and ends the test through the safe state. (The
-    ''' program's own message loop then ends through My.Application, which this runner doesn't use.)
+    ''' File > Exit during a test of Run All closes the window, ends the test through the safe state
+    ''' and the run with it. (The program's own message loop then ends through My.Application,
+    ''' which this runner doesn't use.)
     ''' </summary>
     <Fact>
-    Public Sub ExitDuringATestEndsItInTheSafeState()
+    Public Sub ExitDuringRunAllEndsTheTestInTheSafeStateAndTheRun()
         Dim b As New BenchRun
-        b.Click(Function() b.F.btnStartChamberElectricalTest)
-        b.WaitText(Function() b.F.lblChamberElectricalStatus, "Turning on the bridges...")
+        b.Click(Function() b.F.btnRunAll)
+        b.WaitText(Function() b.F.lblChamberElectricalStatus, "Turning on the bridges...", 60)
         b.Click(Function() b.F.ExitToolStripMenuItem)
         Dim limit As Date = Now.AddSeconds(30)
         Do Until b.F.IsDisposed AndAlso b.Log().LastOrDefault() = "write 3 6004 2 60"
             Assert.True(Now < limit, "the window to close in the safe state")
             Threading.Thread.Sleep(100)
         Loop
+        Threading.Thread.Sleep(3000)
         Dim log As List(Of String) = b.Log()
+        Assert.Equal("write 3 6004 2 60", log.Last())
         Assert.Contains("write 5 6040 1 0", log)
         Assert.DoesNotContain("write 3 6012 1 3", log)
+    End Sub
+
+    ''' <summary>
+    ''' A TCM that never reads back its initialisation fails the chamber electrical test after 10 s.
+    ''' </summary>
+    <Fact>
+    Public Sub ATcmThatNeverInitialisesFailsTheChamberElectricalTest()
+        Dim b As New BenchRun("when 3 6050 1 = 1 then 3 6050 1 = 0")
+        b.Click(Function() b.F.btnStartChamberElectricalTest)
+        b.WaitText(Function() b.F.lblChamberElectricalStatus, "Failed to initialize Temperature Control Module.", 30)
+        b.R.WaitFor(Function() b.F.btnStartChamberElectricalTest.Enabled, "the test to end")
+        Assert.DoesNotContain("operational 3", b.Log())
+        b.Quit()
+    End Sub
+
+    ''' <summary>
+    ''' An SROM that never reports ready: each read gives up after 10 s and its number is not found.
+    ''' </summary>
+    <Fact>
+    Public Sub AnSromThatIsNeverReadyGivesNoSerialNumbers()
+        Dim b As New BenchRun("5 2050 3 1")
+        Dim f As MainFrm = b.F
+        b.Click(Function() f.btnStartCompressorTest)
+        b.WaitText(Function() f.lblCompressorStatus, "Compressor test successful.", 60)
+        Assert.Equal("Cabinet SN: not found.", b.Text(Function() f.lblCabSN))
+        Assert.Equal("Cryostat SN: not found.", b.Text(Function() f.lblCryostatSN))
+        Assert.Equal("TCM SN: TCM-0003", b.Text(Function() f.lblTcmSN))
+        b.Quit()
     End Sub
 
     ''' <summary>
