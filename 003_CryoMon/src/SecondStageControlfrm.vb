@@ -18,8 +18,9 @@ Public Class SecondStageControlfrm
                 Mainfrm.CanList.NamedItem("SECOND_STAGE_UPPER_BAND_LIM").CanValue = 0.6
                 Mainfrm.CanList.NamedItem("SECOND_STAGE_LOWER_BAND_LIM").CanValue = 1.2
             Else
-                ' Only these three values are written in 20 W mode; the others keep their last
-                ' sent values.
+                ' In 20 W mode the max-value limit of 1.2 W mode is switched off and three values
+                ' are written; the others keep their last sent values.
+                Mainfrm.CanList.NamedItem("SECOND_STAGE_IGNORE_MAX_VALUE").CanValue = 1
                 Mainfrm.CanList.NamedItem("SECOND_STAGE_UPPER_BAND_LIM").CanValue = 0.0
                 Mainfrm.CanList.NamedItem("SECOND_STAGE_LOWER_BAND_LIM").CanValue = 20.0
                 Mainfrm.CanList.NamedItem("SECOND_STAGE_TEMP_BAND").CanValue = 10.0

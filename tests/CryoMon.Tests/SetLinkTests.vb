@@ -81,9 +81,10 @@ Public Class SetLinkTests
                          second.cbMode.SelectedIndex = 1
                          Return True
                      End Function)
-            c.Click(second.TSetButton)
+            ' A higher target in 20 W mode is not capped by the 1.2 W mode's limit of 4.58.
+            SetAndClick(c, second.TSetButton, second.txtSecondStageTempSet, "10")
             SetAndClick(c, second.PSetButton, second.txtSecondStagePwrSet, "1.5")
-            c.AssertWrites("write 5 6050 1 4.5", "write 5 6050 3 0", "write 5 6050 4 20", "write 5 6050 2 10", "write 5 6050 5 1", "write 5 6050 6 1",
+            c.AssertWrites("write 5 6050 1 10", "write 5 6050 7 1", "write 5 6050 3 0", "write 5 6050 4 20", "write 5 6050 2 10", "write 5 6050 5 1", "write 5 6050 6 1",
                            "write 5 6050 6 0", "write 5 6053 4 1.5")
             c.ExitProgram()
         End Using
