@@ -58,7 +58,7 @@ Class MultiVuDataFile
         Catch ex As Exception
             ' i.e. Could be a path (or name) containing invalid characters?
             ' May also be path to a non-existent drive (or a local drive with no media inserted---a floppy! etc)
-            Dim FilePathPart As String = FileName.Substring(0, FileName.LastIndexOf("\"))
+            Dim FilePathPart As String = FileName.Substring(0, Math.Max(FileName.LastIndexOf("\"), 0))
 
             ' Invalid characters are reported for the folder part first, then the file name, each
             ' listed once. Otherwise the original error is rethrown as a MultiVuFileException.
@@ -278,7 +278,7 @@ Class MultiVuDataFile
         QuickWrite("; Copyright 1997-2011, PelroZo, Inc. All rights reserved.")
         ' The date format holds a comma, so the date and the time fill two separate fields after
         ' the time stamp.
-        QuickWrite(String.Format("FILEOPENTIME, {0}, {1}", Utils.GetTimestamp(), Date.Now.ToString("M/d/yyyy, h:mm:ss tt")))
+        QuickWrite(String.Format(CultureInfo.InvariantCulture, "FILEOPENTIME, {0}, {1}", Utils.GetTimestamp(), Date.Now.ToString("M/d/yyyy, h:mm:ss tt")))
 		QuickWrite(String.Format("BYAPP, MultiVuDataFile VB.NET class (Rev {0})", Version))
 		QuickWrite(String.Format("TITLE, {0}", Title))
 		QuickWrite("DATATYPE, COMMENT,1")
@@ -373,16 +373,16 @@ Class MultiVuDataFile
 		If columnKey = CommentColHeader Or TypeOf (Value) Is String Then
 			' Rows are joined with bare commas and no quoting, so a comma in any string value
 			' would shift the later columns. Commas become semicolons instead.
-			Value = CType(Value, String).Replace(",", ";")
+			Value = CType(If(Value, ""), String).Replace(",", ";")
 		End If
 
 		'Add Extra digits for Double and Single types
 		If TypeOf (Value) Is Single Then
 			' The "R" format keeps enough digits for the text to parse back to the same Single or
 			' Double.
-			col.Value = CType(Value, Single).ToString("R")
+			col.Value = CType(Value, Single).ToString("R", CultureInfo.InvariantCulture)
 		ElseIf TypeOf (Value) Is Double Then
-			col.Value = CType(Value, Double).ToString("R")
+			col.Value = CType(Value, Double).ToString("R", CultureInfo.InvariantCulture)
 		Else
 			col.Value = Value
 		End If
@@ -541,7 +541,7 @@ Class MultiVuDataFile
 				' Keys are the column titles, so two columns with the same title make Add throw.
 				lineCol.Add(Nothing, headerarray(ColIdx))
 			ElseIf IsNumeric(lineArray(ColIdx)) Then
-				lineCol.Add(CDbl(lineArray(ColIdx)), headerarray(ColIdx))
+				lineCol.Add(Double.Parse(lineArray(ColIdx), CultureInfo.InvariantCulture), headerarray(ColIdx))
 			Else
 				lineCol.Add(lineArray(ColIdx), headerarray(ColIdx))
 			End If

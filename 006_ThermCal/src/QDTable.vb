@@ -64,7 +64,7 @@ Public Class QDTable
     If Not TableData.Columns.Contains("y") Then Throw New QDTableException("Table does not have a y column.")
 
     ' The copy keeps later edits to the caller's table out of this one. SortTable then rebuilds
-    ' into Double x/y columns, filling them by column position rather than by name.
+    ' into Double x/y columns, filling them by column name.
     iTableData = TableData.Copy
     'make sure it's sorted
     SortTable()
@@ -164,7 +164,7 @@ Public Class QDTable
     sw.WriteLine(iXLabel & "," & iYLabel)
     Dim dr As DataRow
     For Each dr In iTableData.Rows
-      sw.WriteLine("  " & dr("x") & ", " & dr("y"))
+      sw.WriteLine("  " & CDbl(dr("x")).ToString(CultureInfo.InvariantCulture) & ", " & CDbl(dr("y")).ToString(CultureInfo.InvariantCulture))
     Next
     sw.Flush()
     sw.Close()
@@ -199,10 +199,10 @@ Public Class QDTable
     Dim iXval As Double
     Dim iYVal As Double
     Try
-      ' Parsing uses the current culture. Spaces around each value are accepted, so "0, 40"
+      ' Parsing uses the invariant culture. Spaces around each value are accepted, so "0, 40"
       ' parses.
-      iXval = Convert.ToDouble(s(0))
-      iYVal = Convert.ToDouble(s(1))
+      iXval = Convert.ToDouble(s(0), CultureInfo.InvariantCulture)
+      iYVal = Convert.ToDouble(s(1), CultureInfo.InvariantCulture)
     Catch e As FormatException
       If LookForColumnHeader Then
         ' Labels are stored untrimmed.
@@ -252,7 +252,7 @@ Public Class QDTable
     rsa = iTableData.Select("", "x ASC")
     templateSortedTable = EmptyDataTableWithQDTableColumns()
     For Each rsaElement In rsa
-      templateSortedTable.Rows.Add(rsaElement.ItemArray)
+      templateSortedTable.Rows.Add(rsaElement("x"), rsaElement("y"))
     Next
     iTableData = templateSortedTable
   End Sub
@@ -281,7 +281,7 @@ Public Class QDTable
     For Each drTemp In iTableData.Rows
       ' Each pass appends ",x,y". For rows (1,10) and (2,20) this builds ",1,10,2,20", and the
       ' leading comma is trimmed below. Values are narrowed to Single.
-      sbRes = Join(New Object() {sbRes, CSng(drTemp("x")), CSng(drTemp("y"))}, ",")
+      sbRes = Join(New Object() {sbRes, CSng(drTemp("x")).ToString(CultureInfo.InvariantCulture), CSng(drTemp("y")).ToString(CultureInfo.InvariantCulture)}, ",")
     Next
     ' With prefix "Table 20", PreFunc Log and PostFunc Linear, the result is "Table 20 2 0 #0
     ' 1,10,2,20". An empty table ends in a trailing space.

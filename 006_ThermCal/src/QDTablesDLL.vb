@@ -364,13 +364,14 @@ Friend Class QDTablesDLL
     Protected srom As ThermCal.QDSROM.SROMComm = QDSROM.SROMComm.Instance()
 
     ''' <summary>
-    ''' A missing DLL shows up only at the first call into it, so that call is wrapped here. The
-    ''' returned handle is stored unchecked.
+    ''' A missing DLL shows up only at the first call into it, so that call is wrapped here. A
+    ''' negative handle is the DLL's error code, and it throws.
     ''' </summary>
     Public Sub New()
       Try
         'Make a new table in the dll and store the handle
         Handle = DLLCOM.NewCalTable()
+        DLLCOM.HandleError(CType(Handle, DLLCOM.TQDTableDllErrors))
       Catch ex As DllNotFoundException
         Throw New QDTablesDLLException("Unable to find StdCall_QDTables.dll.")
       End Try
@@ -380,7 +381,7 @@ Friend Class QDTablesDLL
     ''' Reads the first line that starts with "TABLE" in any case, so "TableX" also matches. Comma
     ''' fields 1 and 2 are the x and y linearization codes. Everything after the first "#0" is a
     ''' list of x,y pairs, and trailing semicolons are ignored. The first number must follow "#0"
-    ''' directly, because a leading comma gives an empty field that CDbl rejects. Codes are set
+    ''' directly, because a leading comma gives an empty field that the parse rejects. Codes are set
     ''' before any point is added. Example: fields "1,2" give Inverse for x and Log_e for y.
     ''' </summary>
     Public Sub New(ByVal cfgFile As String)
@@ -417,9 +418,9 @@ Friend Class QDTablesDLL
         'Parse table string into points
         For Each tmp As String In cfgRead.Split(","c)
           If Double.IsNaN(x) Then
-            x = CDbl(tmp)
+            x = Double.Parse(tmp, CultureInfo.InvariantCulture)
           Else
-            y = CDbl(tmp)
+            y = Double.Parse(tmp, CultureInfo.InvariantCulture)
             ' Values are parsed as Double and narrowed to Single, because the DLL takes floats.
             AddPoint(CSng(x), CSng(y))
             x = Double.NaN
@@ -570,6 +571,7 @@ Friend Class QDTablesDLL
       Try
         'Make a new table in the dll and store the handle
         Handle = DLLCOM.NewMRCalTable()
+        DLLCOM.HandleError(CType(Handle, DLLCOM.TQDTableDllErrors))
       Catch ex As DllNotFoundException
         Throw New QDTablesDLLException("Unable to find StdCall_QDTables.dll.")
       End Try

@@ -199,3 +199,80 @@ Public Class RealRunTests
     End Sub
 
 End Class
+
+''' <summary>
+''' The classes the real run keeps its data, tables and SROM with, called in this process.
+''' </summary>
+Public Class RealRunPartsTests
+
+    ''' <summary>
+    ''' Numbers written and read under a culture whose decimal separator is a comma keep their
+    ''' point: the data file's rows, a table's .tab file and config string, and a CFG file's points.
+    ''' </summary>
+    <Fact>
+    Public Sub FilesAndTablesKeepTheirNumbersUnderACommaCulture()
+        Dim folder As String = NewFolder()
+        Dim was As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            Dim dat As New MultiVuDataFile
+            dat.AddColumn("T (K)")
+            dat.CreateFileAndWriteHeader(Path.Combine(folder, "d.dat"), "t")
+            dat.SetValue("T (K)", 1.5)
+            dat.WriteData()
+            Dim lines() As String = File.ReadAllLines(Path.Combine(folder, "d.dat"))
+            Assert.Equal(4, lines.Single(Function(l) l.StartsWith("FILEOPENTIME")).Split(","c).Length)
+            Assert.Matches("^,\d+(\.\d+)?,1\.5$", lines.Last())
+
+            ' A table whose y column comes first
+            Dim dt As New DataTable
+            dt.Columns.Add("y", GetType(Double))
+            dt.Columns.Add("x", GetType(Double))
+            dt.Rows.Add(20.5, 2.5)
+            dt.Rows.Add(10.5, 1.5)
+            Using t As New QDTable(QDTable.TTableFunc.Linear, QDTable.TTableFunc.Linear, dt, "T1")
+                Assert.Equal("Table 20 0 0 #0 1.5,10.5,2.5,20.5", t.ToConfigString())
+                t.SaveTabFile(Path.Combine(folder, "t.tab"))
+            End Using
+            Using t As New QDTable(Path.Combine(folder, "t.tab"))
+                Assert.Equal({1.5, 10.5, 2.5, 20.5}, t.TableData.Rows.Cast(Of DataRow).SelectMany(Function(r) {CDbl(r("x")), CDbl(r("y"))}))
+            End Using
+
+            File.WriteAllText(Path.Combine(folder, "t.cfg"), "Table 0 0,0,0,#01.5,2.5,3.5,4.5;")
+            Assert.Equal(3.0!, New QDTablesDLL.Table(Path.Combine(folder, "t.cfg")).Temperature(2.0!))
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = was
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub AnSromFileKeepsAValueWithColonsAndEqualsSigns()
+        Dim srom As New QDSROM.SROMFile(New Collection, "P1")
+        srom.ReadSROMFromBuffer({"SROM#1", "[Header]", "Note=STR:a:b=c"})
+        Assert.Contains("Note=STR:a:b=c" & vbCrLf, srom.ToSROMFileString())
+    End Sub
+
+    ''' <summary>
+    ''' With no DoEvents delegate and off the UI thread, a status stuck at busy ends the wait after
+    ''' its 10 s.
+    ''' </summary>
+    <Fact>
+    Public Sub AnSromStuckBusyFailsAfterItsTimeoutWithoutDoEvents()
+        Dim device As String = Path.Combine(NewFolder(), "device.txt")
+        File.WriteAllText(device, "3 2050 3 1" & vbLf)
+        Dim srom As QDSROM.SROMComm = QDSROM.SROMComm.Instance()
+        Dim doEvents = srom.MyDoEventsMethod
+        Dim wasDevice As String = Environment.GetEnvironmentVariable("QDCAN_DEVICE")
+        Environment.SetEnvironmentVariable("QDCAN_DEVICE", device)
+        srom.MyDoEventsMethod = Nothing
+        Try
+            Dim commit As Threading.Tasks.Task = Threading.Tasks.Task.Run(Sub() srom.commitCurrentlySelectedSROM(3))
+            Dim ex As AggregateException = Assert.Throws(Of AggregateException)(Function() commit.Wait(30000))
+            Assert.Equal("Failed to get ready status from SROM.", Assert.IsType(Of QDSROM.SROMException)(ex.InnerException).Message)
+        Finally
+            srom.MyDoEventsMethod = doEvents
+            Environment.SetEnvironmentVariable("QDCAN_DEVICE", wasDevice)
+        End Try
+    End Sub
+
+End Class

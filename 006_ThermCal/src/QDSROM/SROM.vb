@@ -391,9 +391,9 @@ Namespace QDSROM
             ' Example: "Serial_Number=STR:1234" gives name "Serial_Number", type "STR" and data
             ' "1234".
             keyname = sLine.Split("=")(0)
-            data = sLine.Split("=")(1)
+            data = sLine.Split({"="c}, 2)(1)
             keytype = data.Split(":")(0)
-            data = data.Split(":")(1)
+            data = data.Split({":"c}, 2)(1)
 
             resultKey = New SROMKey()
 

@@ -464,6 +464,7 @@ Namespace QDSROM
         Private Sub writeKeyValue(ByVal keyValue As Object, ByVal keyType As TKeyType)
             Dim qdc As QdCan
             qdc = QdCan.Instance(False)
+            pollUntilReady()
             Try
                 Select Case keyType
                     Case TKeyType.UNK 'UnknownKeyType
@@ -521,11 +522,11 @@ Namespace QDSROM
             Dim qdc As QdCan
             qdc = QdCan.Instance(False)
             loopTimerDone = False
-            ' The WinForms timer raises Tick only while messages are pumped, so on the UI thread
-            ' the 10 s timeout can only trip if MyDoEventsMethod is set and pumps the message
-            ' loop.
+            ' The WinForms timer raises Tick only while messages are pumped, so the stopwatch
+            ' also ends the wait after the same 10 s without DoEvents or off the UI thread.
             loopTimer.Interval = 10000
             loopTimer.Start()
+            Dim waited As Stopwatch = Stopwatch.StartNew()
             Try
                 isReady = CByte(qdc.ReadSDO(nodeID, 8272, 3, TCanType.U8, 0))
             Catch ex As CANException
@@ -535,7 +536,7 @@ Namespace QDSROM
 
             Dim failed As Boolean = False
             Do
-                If loopTimerDone Then
+                If loopTimerDone Or waited.ElapsedMilliseconds >= loopTimer.Interval Then
                     failed = True
                     Exit Do
                 Else
