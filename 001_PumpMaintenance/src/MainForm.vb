@@ -225,6 +225,7 @@ Public Class MainForm
                 tbMain.Text = "Warming up sample chamber and discharging magnet."
                 AppendWait()
                 MyDoEvents()
+                MultiVu.Release()
                 MultiVu = New LocalQDInstrumentClasses.DynaCool
                 Do Until MultiVu.WaitConditionReached(True, True, False, False) = True
                     MultiVu.GetTemperature(temperature, temperatureStatus)
@@ -237,6 +238,8 @@ Public Class MainForm
                     If backRequested = True Then
                         backRequested = False
                         state -= 1
+                        MultiVu.Release()
+                        MultiVu = Nothing
                         Return  ' The return overrides the Next and points us to our preceding state.
                     End If
                 Loop

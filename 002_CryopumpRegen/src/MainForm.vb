@@ -296,18 +296,20 @@ Public Class MainForm
         btnBack.Enabled = False
         btnNext.Enabled = False
 
-        MultiVu = New LocalQDInstrumentClasses.DynaCool
+        If notSimulating Then MultiVu = New LocalQDInstrumentClasses.DynaCool
 
         ' This local shadows the wizard's state field, which is why the transitions below use
         ' Me.state.
         Dim state As QDInstrumentBase.ChamberStatus
 
-        MultiVu.GetChamber(state)
+        If notSimulating Then MultiVu.GetChamber(state)
 
         If notSimulating AndAlso state = QDInstrumentBase.ChamberStatus.PurgedAndSealed Then
 
             ' Full regeneration stops services and sets up the controller first; quick goes
             ' straight to PerformRegen.
+            MultiVu.Release()
+            MultiVu = Nothing
             Me.state = If(fullRegen, StateIndexes.StopServices, StateIndexes.PerformRegen)
 
         Else
@@ -333,6 +335,8 @@ Public Class MainForm
 
                     If waitDone Then
 
+                        MultiVu.Release()
+                        MultiVu = Nothing
                         Throw New WizardForm.StopException("Failed to purge chamber.")
 
                     End If
@@ -345,7 +349,7 @@ Public Class MainForm
 
             End If
 
-            MultiVu.Release()
+            If notSimulating Then MultiVu.Release()
             MultiVu = Nothing
 
             Me.state = If(fullRegen, StateIndexes.StopServices, StateIndexes.PerformRegen)

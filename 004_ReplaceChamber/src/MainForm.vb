@@ -291,6 +291,7 @@ Public Class MainForm
                 tbMain.Text = "Warming up sample chamber and discharging magnet."
                 AppendWait()
                 MyDoEvents()
+                MultiVu.Release()
                 MultiVu = New LocalQDInstrumentClasses.DynaCool
                 ' The loop polls once per second with no timeout; only Back leaves it early.
                 ' Afterwards the next state is set explicitly to WaitForNeckWarm rather than
@@ -307,6 +308,8 @@ Public Class MainForm
                     If backRequested Then
                         backRequested = False
                         state = stateToGoBackToAfterWaitingForWarmChamber
+                        MultiVu.Release()
+                        MultiVu = Nothing
                         Exit Sub
                     End If
                 Loop
@@ -656,6 +659,8 @@ Public Class MainForm
                 tbUpdate.Text = "Temperature status: " & MultiVu.TemperatureStatusString(tempStatus)
                 WaitAndDoEvents(1)
                 If waitDone Then
+                    MultiVu.Release()
+                    MultiVu = Nothing
                     Throw New StopException("Failed to achieve 'Near' temperature status.")
                 End If
             Loop Until tempStatus = QDInstrumentBase.TemperatureStatus.Near Or

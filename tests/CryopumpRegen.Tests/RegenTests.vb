@@ -46,6 +46,7 @@ Public Class RegenTests
         Environment.SetEnvironmentVariable("QDCAN_DEVICE", Nothing)
         Environment.SetEnvironmentVariable("QDCAN_LOG", Nothing)
         Environment.SetEnvironmentVariable("SERVICES_DENIED", Nothing)
+        Environment.SetEnvironmentVariable("MULTIVU_DOWN", Nothing)
         File.Delete(logFile)
         File.Delete(deviceFile)
     End Sub
@@ -231,6 +232,16 @@ Public Class RegenTests
         Assert.Equal(10000.0, MultiVuApplication.Field)
         Assert.Equal(QDInstrumentBase.ChamberStatus.Sealed, CType(MultiVuApplication.ChamberStatus, QDInstrumentBase.ChamberStatus))
         Assert.All(ServiceStates(), Sub(s) Assert.Equal(ServiceProcess.ServiceControllerStatus.Running, s))
+    End Sub
+
+    <Fact>
+    Public Sub SimulatedQuickRegenerationRunsThroughWithMultiVuDown()
+        ' The rehearsal opens no MultiVu connection, so an unreachable MultiVu does not stop it
+        Environment.SetEnvironmentVariable("MULTIVU_DOWN", "1")
+        StartPastSealing(simulate:=True, full:=False)
+        WaitMain("Cryopump regeneration complete.", 40)
+        Click(f.btnNext)
+        r.WaitClosed()
     End Sub
 
     <Fact>
