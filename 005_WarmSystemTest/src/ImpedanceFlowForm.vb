@@ -173,6 +173,7 @@ Public Class ImpedanceFlowForm
             MainFrm.SetSafeState()
 
         Catch ex As CANException
+            MainFrm.SetSafeState()
             MsgBox(ex.Message, vbOKOnly, "CAN Error")
 
             Me.lblStatus.Text = "CAN error." & _

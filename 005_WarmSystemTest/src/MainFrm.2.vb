@@ -532,6 +532,7 @@ Partial Public Class MainFrm
 
 
         Catch ex As CANException
+            SetSafeState()
             MsgBox(ex.Message, MsgBoxStyle.OkOnly, "CAN Error")
             lblElectricalStatus.Text = "CAN error." & vbNewLine & "Please verify that the Cryostat Controller and Cryostat Utility Module are turned on and connected to CAN, then try again"
             preventFinallyStatus = True

@@ -206,7 +206,9 @@ Partial Public Class MainFrm
             wasError = True
             SetSafeState()
         Catch ex As CANException
-            ' Shows the CAN message box, then falls through to Finally like the other error paths.
+            ' Puts the hardware in its safe state and shows the CAN message box, then falls through
+            ' to Finally like the other error paths.
+            SetSafeState()
             MsgBox(ex.Message, MsgBoxStyle.OkOnly, "CAN Error")
             ' Use default error action
             lblCircStatus.Text = "CAN error." & vbCrLf & "Please verify that the Cryostat Controller is turned on and connected to CAN, then try again."
@@ -228,8 +230,8 @@ Partial Public Class MainFrm
 
     ''' <summary>
     ''' Waits for HIVAC_PRESSURE to drop strictly below targetTorr within timeoutSec. On timeout it
-    ''' writes desc into the chamber status text, marks trGaugeAtmCal failed and returns False
-    ''' instead of throwing. Only the gauge calibration uses it.
+    ''' writes desc into the chamber status text, marks trGaugeAtmCal failed, clears the
+    ''' calibration gate and returns False instead of throwing. Only the gauge calibration uses it.
     ''' </summary>
     Private Function WaitForPressureBelowTarget(ByVal targetTorr As Double, ByVal timeoutSec As Integer, ByVal desc As String) As Boolean
         StartTimerForWaitingDuringTest(timeoutSec)
@@ -242,6 +244,7 @@ Partial Public Class MainFrm
         If timedOut Then
             lblChamberGasStatus.Text = "Timed out while " & desc & "." & vbCrLf & "Please fix the problem and run the test again."
             trGaugeAtmCal.Success = TriState.False
+            CanList.NamedItem("HIVAC_ATM_CALC_GATE").CanValue = 0
             Return False
         Else
             Return True
@@ -263,6 +266,7 @@ Partial Public Class MainFrm
         If timedOut Then
             lblChamberGasStatus.Text = "Timed out while " & desc & "." & vbCrLf & "Please fix the problem and run the test again."
             trGaugeAtmCal.Success = TriState.False
+            CanList.NamedItem("HIVAC_ATM_CALC_GATE").CanValue = 0
             Return False
         Else
             Return True
@@ -289,8 +293,8 @@ Partial Public Class MainFrm
     ''' <summary>
     ''' Calibrates the HIVAC gauge against a helium atmosphere. There are two pump-down and helium
     ''' vent cycles, then a final pump-down below 10. Firmware older than vFirstAtmCal leaves the
-    ''' result at UseDefault, neither pass nor fail. A timeout returns without throwing, so
-    ''' RunChamberGasTest carries on with its next step.
+    ''' result at UseDefault, neither pass nor fail. A timeout throws TestFailedException, so
+    ''' RunChamberGasTest ends in its safe state.
     ''' </summary>
     Private Sub DoGaugeAtmCal()
         Const vFirstAtmCal As String = "02.01.06"  ' version where atm cal was introduced
@@ -302,7 +306,7 @@ Partial Public Class MainFrm
             Return
         End If
 
-        ' The gate is set before any venting and cleared only after the final pump-down.
+        ' The gate is set before any venting and cleared after the final pump-down or a timeout.
         CanList.NamedItem("HIVAC_ATM_CALC_GATE").CanValue = 1
         CanList.NamedItem("HIVAC_ATM_CALC_THRESHOLD").CanValue = 10.0
         lblChamberGasStatus.Text = "Establishing He Atmosphere in chamber for gauge atmospheric cal..."
@@ -312,13 +316,13 @@ Partial Public Class MainFrm
             MyDoEvents()
             CanList.NamedItem("CHAMBER_COMMAND").CanValue = TChamberGasSettings.PumpContinuous
             WaitAndDoEvents(60)
-            If Not WaitForPressureBelowTarget(10, 120, "evacuating chamber for gauge atmospheric calibration") Then Exit Sub
+            If Not WaitForPressureBelowTarget(10, 120, "evacuating chamber for gauge atmospheric calibration") Then Throw New TestFailedException
             CanList.NamedItem("CRYO_FLUSH_VALVE").CanValue = 0 ' Close purge valve
             WaitAndDoEvents(2)
             CanList.NamedItem("CRYO_HE_VENT_VALVE").CanValue = 1 ' open vent line
             WaitAndDoEvents(5)
             ' Venting counts as done only above ChamberVentTarget, 760.
-            If Not WaitForPressureAboveTarget(ChamberVentTarget, 60, "venting chamber for gauge atmospheric calibration") Then Exit Sub
+            If Not WaitForPressureAboveTarget(ChamberVentTarget, 60, "venting chamber for gauge atmospheric calibration") Then Throw New TestFailedException
             CanList.NamedItem("CRYO_HE_VENT_VALVE").CanValue = 0  ' close chamber vent line
             WaitAndDoEvents(5)
             CanList.NamedItem("CRYO_FLUSH_VALVE").CanValue = 1       ' Open purge valve
@@ -328,7 +332,7 @@ Partial Public Class MainFrm
         MyDoEvents()
         CanList.NamedItem("CHAMBER_COMMAND").CanValue = TChamberGasSettings.PumpContinuous
         WaitAndDoEvents(60)
-        If Not WaitForPressureBelowTarget(10, 120, "evacuating chamber for gauge atmospheric calibration") Then Exit Sub
+        If Not WaitForPressureBelowTarget(10, 120, "evacuating chamber for gauge atmospheric calibration") Then Throw New TestFailedException
         ' The reported value is the pressure after the final pump-down, before the purge and
         ' isolation valves close.
         Dim press As Double = CanList.NamedItem("HIVAC_PRESSURE").CanValue
@@ -400,14 +404,15 @@ Partial Public Class MainFrm
             'Measure case pressure
             Dim casepressure As Double = CanList.NamedItem("HIVAC_PRESSURE").CanValue
 
-            ' When the case is already under target it is vented with air for 30 s. Without that,
-            ' the evacuation loop below would exit on its first reading and the step would not be
-            ' exercised.
+            ' When the case is already under target it is vented with air for 30 s, and the vent is
+            ' closed again for the pump-down. Without that, the evacuation loop below would exit on
+            ' its first reading and the step would not be exercised.
             If casepressure < CasePumpTargetPressureTorr Then
 
                 lblChamberGasStatus.Text = "Venting up case..."
                 CanList.NamedItem("CRYO_AIR_VENT_VALVE").CanValue = 1
                 WaitAndDoEvents(30)
+                CanList.NamedItem("CRYO_AIR_VENT_VALVE").CanValue = 0
 
             End If
 
@@ -595,6 +600,7 @@ Partial Public Class MainFrm
             wasError = True
             SetSafeState()
         Catch ex As CANException
+            SetSafeState()
             MsgBox(ex.Message, MsgBoxStyle.OkOnly, "CAN Error")
             ' Use default error action
             lblChamberGasStatus.Text = "CAN error." & vbCrLf & "Please verify that the Cryostat Controller and High Vaccum Gauge are turned on and connected to CAN, then try again."

@@ -195,6 +195,7 @@ Partial Public Class MainFrm
             Call SetSafeState()
             Exit Sub
         Catch ex As CANException
+            Call SetSafeState()
             Call MsgBox(ex.Message, MsgBoxStyle.OkOnly, "CAN Error")
             lblChamberElectricalStatus.Text = "CAN error." & vbCrLf &
                 "Please verify that the Temperature Control Module is turned on and connected to CAN, then try again"
@@ -582,7 +583,7 @@ Partial Public Class MainFrm
         Dim q As QdCan = QdCan.Instance
 
         Dim sromIn As QDSROM = QDSROM.Instance
-        ' The SROM's 10 s ready limit is a Forms timer, which ticks only while messages are pumped.
+        ' The SROM pumps messages through this while it waits up to 10 s for ready.
         sromIn.MyDoEventsMethod = AddressOf Application.DoEvents
 
         Try

@@ -11,7 +11,7 @@ Public Class QDSROM
         If ThisInstance Is Nothing Then
             ThisInstance = New QDSROM
             ThisInstance.MyDoEventsMethod = Nothing
-            ThisInstance.loopTimer = New Timer
+            ThisInstance.loopTimer = New Timers.Timer
             ThisInstance.loopTimerDone = False
         End If
         Return ThisInstance
@@ -23,7 +23,7 @@ Public Class QDSROM
     ' Use these to lock QvCan to invisible batch writes during read or write in case
     ' of a later delete command. Don't want to hog the whole of runtime if anyone wants to watch.
     Public MyDoEventsMethod As QdCan.MyDoEventsDelegate
-    Private WithEvents loopTimer As Timer
+    Private WithEvents loopTimer As Timers.Timer
     Private loopTimerDone As Boolean
 
 #Region "Individual key functions to allow call-back of information"
@@ -509,9 +509,8 @@ Public Class QDSROM
         ' timer ended the wait.
         timeout = False
 
-        ' This is a Windows Forms timer, so Tick is raised only while window messages are pumped.
-        ' The 10-second limit therefore depends on MyDoEventsMethod pumping messages between
-        ' polls.
+        ' The timer raises Elapsed on a thread of its own, so the 10-second limit holds whether or
+        ' not MyDoEventsMethod pumps messages between polls.
         Do Until loopTimerDone ' sits here until done
 
             readyval = readyval And 1
@@ -545,7 +544,7 @@ Public Class QDSROM
     ''' <summary>
     ''' Stopping here makes each Start in pollUntilReady give exactly one 10-second window.
     ''' </summary>
-    Private Sub loopTimer_Tick(ByVal sender As Object, ByVal e As System.EventArgs) Handles loopTimer.Tick
+    Private Sub loopTimer_Tick(ByVal sender As Object, ByVal e As System.EventArgs) Handles loopTimer.Elapsed
         loopTimer.Stop()
         loopTimerDone = True
     End Sub

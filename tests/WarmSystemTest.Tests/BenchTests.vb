@@ -216,6 +216,66 @@ Public Class BenchTests
     End Sub
 
     ''' <summary>
+    ''' A case already below target is vented with air for 30 s; the vent is closed again before
+    ''' the case is pumped down.
+    ''' </summary>
+    <Fact>
+    Public Sub ACaseAlreadyBelowTargetHasItsAirVentClosedForThePumpDown()
+        Dim b As New BenchRun("13 100A 0 02.01.05", "when 5 6200 11 = 1 then 13 6000 1 = 50")
+        b.Click(Function() b.F.btnRunChamberGasTests)
+        b.WaitText(Function() b.F.lblChamberGasStatus, "Evacuating case.", 150)
+        Dim log As List(Of String) = b.Log()
+        Dim opened As Integer = log.IndexOf("write 5 6200 6 1")
+        Assert.True(0 < opened AndAlso opened < log.LastIndexOf("write 5 6200 6 0"), String.Join(" | ", log))
+        b.Click(Function() b.F.btnAbortChamberGasTests)
+        b.WaitText(Function() b.F.lblChamberGasStatus, "Chamber gas test aborted.")
+        b.Quit()
+    End Sub
+
+    ''' <summary>
+    ''' An SROM as Instance gives it, with no message pump, that never reports ready: the read
+    ''' still gives up after its 10 s.
+    ''' </summary>
+    <Fact>
+    Public Sub AnSromThatIsNeverReadyGivesUpWithoutAMessagePump()
+        Dim b As New BenchRun("5 2050 3 1")
+        Dim failure As Exception = Nothing
+        Dim reader As New Threading.Thread(Sub()
+                                               Try
+                                                   QDSROM.Instance.MyDoEventsMethod = Nothing
+                                                   QDSROM.Instance.readSROMKey(5, 1, "Header:Serial_Number")
+                                               Catch ex As Exception
+                                                   failure = ex
+                                               End Try
+                                           End Sub) With {.IsBackground = True}
+        reader.Start()
+        Assert.True(reader.Join(30000), "the read to give up")
+        Assert.IsType(Of SROMException)(failure)
+        b.Quit()
+    End Sub
+
+    ''' <summary>
+    ''' The cryostat controller stops answering during the impedance flow test's pump-down, with
+    ''' the heartbeat off and the loop circulating: the test shows the CAN error and ends through
+    ''' the safe state.
+    ''' </summary>
+    <Fact>
+    Public Sub ACanErrorDuringTheImpedanceFlowTestEndsItInTheSafeState()
+        Dim b As New BenchRun
+        b.Click(Function() b.F.ImpedanceFlowTestToolStripMenuItem)
+        Dim d As ImpedanceFlowForm = b.Dialog(Of ImpedanceFlowForm)()
+        b.Click(Function() d.btnStart)
+        b.R.WaitFor(Function() b.Log().Contains("write 5 6020 5 5000"), "the pump-down")
+        b.Steer("absent 5")
+        b.R.ClickDialogButton("CAN Error", "OK", 90)
+        b.WaitText(Function() d.lblStatus, "CAN error.")
+        Assert.Equal("write 3 6004 2 60", b.Log().Last())
+        b.Click(Function() d.btnClose)
+        b.R.WaitFor(Function() Not d.Visible AndAlso Not d.Modal, "the dialog to close")
+        b.Quit()
+    End Sub
+
+    ''' <summary>
     ''' The impedance flow dialog starts its test (pump-down first), aborts it through the safe
     ''' state, saves itself as PDF and closes.
     ''' </summary>
