@@ -52,7 +52,7 @@ Public Class MainFrm
         Dim tmp As QdCan
         tmp = QdCan.Instance(False)
         tmp.numberOfAttempts = 5
-        ' The SROM's 10 s ready limit is a Forms timer, which ticks only while messages are pumped.
+        ' The SROM pumps messages through this while it waits up to 10 s for ready.
         QDSROM.SROMComm.Instance().MyDoEventsMethod = AddressOf Application.DoEvents
 
         'Initialize the calibration data

@@ -16,7 +16,7 @@ Namespace QDSROM
         ' Handle to DoEvents in used application to allow the code here to be re-entered as needed.
         Public MyDoEventsMethod As QdCan.MyDoEventsDelegate
 
-        Private WithEvents loopTimer As System.Windows.Forms.Timer
+        Private WithEvents loopTimer As System.Timers.Timer
         Private loopTimerDone As Boolean
 
         Public Shared Function Instance() As SROMComm
@@ -24,7 +24,7 @@ Namespace QDSROM
             If ThisInstance Is Nothing Then
                 ThisInstance = New SROMComm
                 ThisInstance.MyDoEventsMethod = Nothing
-                ThisInstance.loopTimer = New System.Windows.Forms.Timer
+                ThisInstance.loopTimer = New System.Timers.Timer
                 ThisInstance.loopTimerDone = False
             End If
 
@@ -522,11 +522,10 @@ Namespace QDSROM
             Dim qdc As QdCan
             qdc = QdCan.Instance(False)
             loopTimerDone = False
-            ' The WinForms timer raises Tick only while messages are pumped, so the stopwatch
-            ' also ends the wait after the same 10 s without DoEvents or off the UI thread.
+            ' The timer raises Elapsed on a thread of its own, so the 10 s timeout trips whether or
+            ' not MyDoEventsMethod pumps the message loop.
             loopTimer.Interval = 10000
             loopTimer.Start()
-            Dim waited As Stopwatch = Stopwatch.StartNew()
             Try
                 isReady = CByte(qdc.ReadSDO(nodeID, 8272, 3, TCanType.U8, 0))
             Catch ex As CANException
@@ -536,7 +535,7 @@ Namespace QDSROM
 
             Dim failed As Boolean = False
             Do
-                If loopTimerDone Or waited.ElapsedMilliseconds >= loopTimer.Interval Then
+                If loopTimerDone Then
                     failed = True
                     Exit Do
                 Else
@@ -563,7 +562,7 @@ Namespace QDSROM
             End If
         End Sub
 
-        Private Sub loopTimer_Tick(ByVal sender As Object, ByVal e As EventArgs) Handles loopTimer.Tick
+        Private Sub loopTimer_Tick(ByVal sender As Object, ByVal e As EventArgs) Handles loopTimer.Elapsed
             loopTimer.Stop()
             loopTimerDone = True
         End Sub
