@@ -93,7 +93,7 @@ Partial Class Mainfrm
         Me.AllowControlToolStripMenuItem = New System.Windows.Forms.ToolStripMenuItem()
         Me.AlwayOnTopToolStripMenuItem = New System.Windows.Forms.ToolStripMenuItem()
         Me.ToolStripSeparator1 = New System.Windows.Forms.ToolStripSeparator()
-        Me.SdsToolStripMenuItem = New System.Windows.Forms.ToolStripMenuItem()
+        Me.AdvancedToolStripMenuItem = New System.Windows.Forms.ToolStripMenuItem()
         Me.RunForeverToolStripMenuItem = New System.Windows.Forms.ToolStripMenuItem()
         Me.SetHearbeatToolStripMenuItem = New System.Windows.Forms.ToolStripMenuItem()
         Me.SetOperationalToolStripMenuItem = New System.Windows.Forms.ToolStripMenuItem()
@@ -834,7 +834,7 @@ Partial Class Mainfrm
         '
         'ControlsToolStripMenuItem
         '
-        Me.ControlsToolStripMenuItem.DropDownItems.AddRange(New System.Windows.Forms.ToolStripItem() {Me.AllowControlToolStripMenuItem, Me.AlwayOnTopToolStripMenuItem, Me.ToolStripSeparator1, Me.SdsToolStripMenuItem, Me.ToolStripSeparator2})
+        Me.ControlsToolStripMenuItem.DropDownItems.AddRange(New System.Windows.Forms.ToolStripItem() {Me.AllowControlToolStripMenuItem, Me.AlwayOnTopToolStripMenuItem, Me.ToolStripSeparator1, Me.AdvancedToolStripMenuItem, Me.ToolStripSeparator2})
         Me.ControlsToolStripMenuItem.Name = "ControlsToolStripMenuItem"
         Me.ControlsToolStripMenuItem.Size = New System.Drawing.Size(64, 20)
         Me.ControlsToolStripMenuItem.Text = "Controls"
@@ -857,12 +857,12 @@ Partial Class Mainfrm
         Me.ToolStripSeparator1.Name = "ToolStripSeparator1"
         Me.ToolStripSeparator1.Size = New System.Drawing.Size(144, 6)
         '
-        'SdsToolStripMenuItem
+        'AdvancedToolStripMenuItem
         '
-        Me.SdsToolStripMenuItem.DropDownItems.AddRange(New System.Windows.Forms.ToolStripItem() {Me.RunForeverToolStripMenuItem, Me.SetHearbeatToolStripMenuItem, Me.SetOperationalToolStripMenuItem})
-        Me.SdsToolStripMenuItem.Name = "SdsToolStripMenuItem"
-        Me.SdsToolStripMenuItem.Size = New System.Drawing.Size(147, 22)
-        Me.SdsToolStripMenuItem.Text = "Advanced"
+        Me.AdvancedToolStripMenuItem.DropDownItems.AddRange(New System.Windows.Forms.ToolStripItem() {Me.RunForeverToolStripMenuItem, Me.SetHearbeatToolStripMenuItem, Me.SetOperationalToolStripMenuItem})
+        Me.AdvancedToolStripMenuItem.Name = "AdvancedToolStripMenuItem"
+        Me.AdvancedToolStripMenuItem.Size = New System.Drawing.Size(147, 22)
+        Me.AdvancedToolStripMenuItem.Text = "Advanced"
         '
         'RunForeverToolStripMenuItem
         '
@@ -979,7 +979,7 @@ Partial Class Mainfrm
     Friend WithEvents ControlsToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
     Friend WithEvents AllowControlToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
     Friend WithEvents ToolStripSeparator1 As System.Windows.Forms.ToolStripSeparator
-    Friend WithEvents SdsToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents AdvancedToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
     Friend WithEvents RunForeverToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
     Friend WithEvents MenuStrip1 As System.Windows.Forms.MenuStrip
     Friend WithEvents ChamberPressure As System.Windows.Forms.Label

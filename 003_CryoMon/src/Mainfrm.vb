@@ -454,7 +454,7 @@ Public Class Mainfrm
         SecondStageControlActivate.Visible = SetPointsAllowed
         RunForeverToolStripMenuItem.Enabled = SetPointsAllowed
         StatusControlActivate.Visible = SetPointsAllowed
-        SdsToolStripMenuItem.Enabled = SetPointsAllowed
+        AdvancedToolStripMenuItem.Enabled = SetPointsAllowed
     End Sub
 
     Public PasswordGiven As Boolean = False

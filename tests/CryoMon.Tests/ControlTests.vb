@@ -8,8 +8,8 @@ Public Class ControlTests
         Using c As New CryoMonRun()
             Dim f As Mainfrm = c.F
             Dim links() As LinkLabel = {f.MainFlowControlActivate, f.CryopumpControlActivate, f.LevelControlActivate, f.FirstStageControlActivate, f.SecondStageControlActivate, f.StatusControlActivate}
-            Dim controlShown As Func(Of Boolean) = Function() links.All(Function(l) l.Visible) AndAlso f.SdsToolStripMenuItem.Enabled AndAlso f.RunForeverToolStripMenuItem.Enabled
-            Dim controlHidden As Func(Of Boolean) = Function() links.All(Function(l) Not l.Visible) AndAlso Not f.SdsToolStripMenuItem.Enabled AndAlso Not f.RunForeverToolStripMenuItem.Enabled
+            Dim controlShown As Func(Of Boolean) = Function() links.All(Function(l) l.Visible) AndAlso f.AdvancedToolStripMenuItem.Enabled AndAlso f.RunForeverToolStripMenuItem.Enabled
+            Dim controlHidden As Func(Of Boolean) = Function() links.All(Function(l) Not l.Visible) AndAlso Not f.AdvancedToolStripMenuItem.Enabled AndAlso Not f.RunForeverToolStripMenuItem.Enabled
             Assert.True(c.R.Read(controlHidden))
             c.Click(f.AlwayOnTopToolStripMenuItem)
             c.R.WaitFor(Function() f.TopMost, "always on top")
