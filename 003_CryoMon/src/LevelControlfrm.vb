@@ -14,12 +14,12 @@ Public Class LevelControlfrm
             My.Forms.Mainfrm.CanList.NamedItem("LEVEL_CONTROL_TYPE").CanValue = 255 'selects RPN
             My.Forms.Mainfrm.CanList.NamedItem("LEVEL_CONTROL_TARGET").CanValue = setpoint
             My.Forms.Mainfrm.CanList.NamedItem("LEVEL_CONTROL_BAND").CanValue = 30
-            My.Forms.Mainfrm.CanList.NamedItem("LEVEL_CONTROL_UPPER_BAND_LIM").CanValue = CType(0.025, Double)
-            My.Forms.Mainfrm.CanList.NamedItem("LEVEL_CONTROL_LOWER_BAND_LIM").CanValue = CType(0.0, Double)
+            My.Forms.Mainfrm.CanList.NamedItem("LEVEL_CONTROL_UPPER_BAND_LIM").CanValue = 0.025
+            My.Forms.Mainfrm.CanList.NamedItem("LEVEL_CONTROL_LOWER_BAND_LIM").CanValue = 0.0
             My.Forms.Mainfrm.CanList.NamedItem("LEVEL_CONTROL_MODE").CanValue = 1
             My.Forms.Mainfrm.CanList.NamedItem("LEVEL_CONTROL_DONT_USE_MAX").CanValue = 1
             My.Forms.Mainfrm.CanList.NamedItem("LEVEL_CONTROL_USE_TWO_SLOPES").CanValue = 0
-            My.Forms.Mainfrm.CanList.NamedItem("LEVEL_TOTAL_FLOW_POWER").CanValue = CType(totalFlowPower, Double)
+            My.Forms.Mainfrm.CanList.NamedItem("LEVEL_TOTAL_FLOW_POWER").CanValue = totalFlowPower
             ' Execute is written last, after every level parameter has been set.
             My.Forms.Mainfrm.CanList.NamedItem("LEVEL_CONTROL_EXECUTE").CanValue = 1
         Catch ex As InvalidCastException
