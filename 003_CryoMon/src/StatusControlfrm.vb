@@ -27,8 +27,7 @@ Public Class StatusControlfrm
             Mainfrm.CanList.NamedItem("CIRCULATION_LOOP_STATUS_HIGH_NIBBLE").CanValue = CInt(fields(0)) * 16.0
             fields = Split(comboStartupRegen.SelectedItem.ToString, ":")
             Mainfrm.CanList.NamedItem("CHAMBER_STATUS_HIGH_NIBBLE").CanValue = CInt(fields(0)) * 16.0
-            Dim str As String = comboCaseStatus.SelectedItem.ToString
-            fields = Split(str, ":")
+            fields = Split(comboCaseStatus.SelectedItem.ToString, ":")
             ' "11" gives 1 + 1 * 16 = 17: the first digit is the high nibble and the second the
             ' low nibble, matching the 17 case in RefreshStatuses.
             Mainfrm.CanList.NamedItem("CASE_STATUS").CanValue = CInt(fields(0).Substring(1, 1)) + CInt(fields(0).Substring(0, 1)) * 16.0
