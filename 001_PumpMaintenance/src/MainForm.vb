@@ -202,7 +202,7 @@ Public Class MainForm
         Else ' If we are not controlling temperature, we can skip waiting for the chamber to warm.
             ' Without temperature control, Back returns to RemovePanels and Next jumps straight to
             ' ReadyToReplace, skipping WaitForChamberWarm.
-            WaitForBackOrNext(CType(state - 1, StateIndexes), StateIndexes.ReadyToReplace)
+            WaitForBackOrNext(state - 1, StateIndexes.ReadyToReplace)
         End If
     End Sub
 
