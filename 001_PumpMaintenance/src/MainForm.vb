@@ -281,7 +281,7 @@ Public Class MainForm
             ' Heartbeats are disabled before the node is set operational and before any valve or
             ' loop values are written.
             CanList.NamedItem("HEARTBEAT_TIMEOUT_SET").CanValue = -1    ' Disable heartbeats
-            canInterface.SetOperational(5)
+            canInterface.SetOperational(CRYO_NODE_ID)
             CanList.NamedItem("CIRCULATION_LOOP_STATE").CanValue = TCirculationLoopSettings.SealCircLoop
             CanList.NamedItem("CRYO_BYPASS_VALVE").CanValue = 0 ' Start with cryo compressor so we can balance pressure
             SetFlow(5000)
