@@ -248,9 +248,9 @@ Public Class MainForm
             AppendWait()
             MyDoEvents()
 
-            ' Value 3 is the same chamber command written in PerformRegen; writing 0 stops it in
-            ' FinishRegen and SetSafeState.
-            If notSimulating Then CanList.NamedItem("CHAMBER_COMMAND").CanValue = 3
+            ' PumpContinuous is the same chamber command written in PerformRegen; writing Seal stops it
+            ' in FinishRegen and SetSafeState.
+            If notSimulating Then CanList.NamedItem("CHAMBER_COMMAND").CanValue = TChamberGasSettings.PumpContinuous
             waitDone = False
             ' 60 * 1000 ms gives the pump-down 60 s before the loop gives up.
             waitTimer.Interval = 60 * 1000
@@ -271,7 +271,7 @@ Public Class MainForm
 
                         ' Clear the chamber command before leaving so pumping does not continue
                         ' after the failure.
-                        CanList.NamedItem("CHAMBER_COMMAND").CanValue = 0
+                        CanList.NamedItem("CHAMBER_COMMAND").CanValue = TChamberGasSettings.Seal
                         Throw New WizardForm.StopException("Failed to pump down chamber. Please check the chamber KF flange and then restart the program.")
 
                     End If
@@ -391,7 +391,7 @@ Public Class MainForm
 
             ' The chamber command gets 10 s before the valve opens, and the heater is energised
             ' last.
-            CanList.NamedItem("CHAMBER_COMMAND").CanValue = 3
+            CanList.NamedItem("CHAMBER_COMMAND").CanValue = TChamberGasSettings.PumpContinuous
             WaitAndDoEvents(10)
             CanList.NamedItem("CRYO_HIVAC_VALVE_OPEN_CLOSE").CanValue = 1
             CanList.NamedItem("CRYOPUMP_HEATER_VOLTS").CanValue = REGEN_VOLTAGE
@@ -435,7 +435,7 @@ Public Class MainForm
 
             ' Heater off before the chamber command is cleared, the same order as SetSafeState.
             CanList.NamedItem("CRYOPUMP_HEATER_VOLTS").CanValue = 0.0
-            CanList.NamedItem("CHAMBER_COMMAND").CanValue = 0
+            CanList.NamedItem("CHAMBER_COMMAND").CanValue = TChamberGasSettings.Seal
 
         End If
 
@@ -486,7 +486,7 @@ Public Class MainForm
         Try
             ' set heater voltage to zero first so pump won't seal until cryopump is cold
             CanList.NamedItem("CRYOPUMP_HEATER_VOLTS").CanValue = 0.0
-            CanList.NamedItem("CHAMBER_COMMAND").CanValue = 0
+            CanList.NamedItem("CHAMBER_COMMAND").CanValue = TChamberGasSettings.Seal
 
         Catch ex As Exception
 
