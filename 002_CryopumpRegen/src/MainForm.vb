@@ -368,7 +368,7 @@ Public Class MainForm
 
             ' Reached after StopServices, which only the full path enters.
             CanList.NamedItem("HEARTBEAT_TIMEOUT_SET").CanValue = -1
-            can.SetOperational(5L)
+            can.SetOperational(CRYO_NODE_ID)
 
         End If
 
