@@ -519,10 +519,10 @@ Public Class WizardForm
     ''' </summary>
     Protected Overridable Sub SetSafeState()
         Try
-            Const gauge_current_val As Double = 0.7
+            Const SAFE_HEATER_POWER As Double = 0.7
             ' The heater power is written before the loop is sealed. If this write fails, the seal
             ' is not attempted either.
-            CanList.NamedItem("SECOND_STAGE_HEATER_POWER").CanValue = gauge_current_val
+            CanList.NamedItem("SECOND_STAGE_HEATER_POWER").CanValue = SAFE_HEATER_POWER
             'Send the device to Seal circulation loop
             CanList.NamedItem("CIRCULATION_LOOP_STATE").CanValue = TCirculationLoopSettings.SealCircLoop
         Catch ex As Exception
