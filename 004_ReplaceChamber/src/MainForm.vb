@@ -409,11 +409,11 @@ Public Class MainForm
         MyDoEvents()
         If notSimulating Then
             Dim tankPressure As Double
-            Dim BRIRIREX As QdCan
-            BRIRIREX = QdCan.Instance
+            Dim can As QdCan
+            can = QdCan.Instance
 
             CanList.NamedItem("HEARTBEAT_TIMEOUT_SET").CanValue = -1
-            BRIRIREX.SetOperational(5)
+            can.SetOperational(CRYO_NODE_ID)
 
             CanList.NamedItem("CIRCULATION_LOOP_STATE").CanValue = TCirculationLoopSettings.SealCircLoop
             CanList.NamedItem("CRYO_BYPASS_VALVE").CanValue = 0
@@ -735,12 +735,12 @@ Public Class MainForm
         Dim tempNeck As Double
         Dim tempUpperNeck As Double
         If notSimulating Then
-            Dim BRIRIREX As QdCan = QdCan.Instance
+            Dim can As QdCan = QdCan.Instance
             ' After the TCM reset there is a 20 s wait before the node is set operational and the
             ' bridges are configured.
             CanList.NamedItem("TCM_RESET").CanValue = 1234
             WaitAndDoEvents(20)
-            BRIRIREX.SetOperational(3)
+            can.SetOperational(TCM_NODE_ID)
             ' All three bridges get the same excitation and modes. The 5 s wait afterwards lets
             ' the readings settle before they are sampled.
             CanList.NamedItem("BLOCK_EXCITATION_UVOLTS").CanValue = 10000.0
