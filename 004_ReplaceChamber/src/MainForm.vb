@@ -786,7 +786,6 @@ Public Class MainForm
 
     Private Function NeckIsWarm() As Boolean
         Dim neck, upperNeck As Double
-        Dim BRIRIREX As QdCan = QdCan.Instance
         Try
             neck = CanList.NamedItem("NECK_TEMPERATURE").CanValue
             upperNeck = CanList.NamedItem("UPPER_NECK_TEMPERATURE").CanValue
