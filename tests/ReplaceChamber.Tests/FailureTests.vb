@@ -40,7 +40,7 @@ Public Class FailureTests
 
     <Fact>
     Public Sub ChamberNotNearInTimeEndsOnTheErrorScreen()
-        MultiVuApplication.TemperatureStatus = 6 'Chasing
+        MultiVuApplication.TemperatureStatus = QDInstrumentBase.TemperatureStatus.Chasing
         Start(Function() New WizardFrom("WaitForNear"))
         WaitText("Temperature status: Chasing", 10, "tbUpdate")
         ' The 300 s limit, cut short.

@@ -27,7 +27,7 @@ Public Class PathTests
 
         NextTo("Press 'Test Chamber' to run the test.")
         ' MultiVu is Chasing once the services are back, until the test makes it Near.
-        MultiVuApplication.TemperatureStatus = 6
+        MultiVuApplication.TemperatureStatus = QDInstrumentBase.TemperatureStatus.Chasing
         Dim mark As Integer = Log().Count
         Press("btnUtility")
         WaitText("New sample chamber thermometers are reading as expected.", 40)
@@ -73,7 +73,7 @@ Public Class PathTests
         For Each name As String In {"DynacoolTempCtrl", "DynacoolMagnetCtrl", "DynacoolCryostatCtrl"}
             Assert.Equal(ServiceControllerStatus.Running, ServiceStatus(name))
         Next
-        MultiVuApplication.TemperatureStatus = 5 'Near
+        MultiVuApplication.TemperatureStatus = QDInstrumentBase.TemperatureStatus.Near
         WaitText("Sample chamber replacement complete.")
         text = Shown("tbMain")
         Assert.Contains("296.0 K is in the expected range 210 - 310 K.", text)
@@ -128,7 +128,7 @@ Public Class PathTests
     <Fact>
     Public Sub WithoutControlOnlyTheConnectionIsChecked()
         ' A chamber still chasing and a cold neck would hold the warm-up waits.
-        MultiVuApplication.TemperatureStatus = 6
+        MultiVuApplication.TemperatureStatus = QDInstrumentBase.TemperatureStatus.Chasing
         File.AppendAllText(Device, "3 6121 2 200" & vbLf)
         Start()
         NextTo("Choose whether")
@@ -157,8 +157,8 @@ Public Class PathTests
         NextTo("Warming up sample chamber and discharging magnet.")
         WaitText("Temperature status: Chasing" & vbNewLine & "Field status: Charging", 10, "tbUpdate")
         BackTo("Place a piece of foam")
-        MultiVuApplication.TemperatureStatus = 1
-        MultiVuApplication.FieldStatus = 4
+        MultiVuApplication.TemperatureStatus = QDInstrumentBase.TemperatureStatus.Stable
+        MultiVuApplication.FieldStatus = QDInstrumentBase.FieldStatus.StableDriven
         NextTo("Waiting for the neck and upper neck to warm up.")
         WaitText("Neck: 300.00 K. Target: 315.00 K." & vbNewLine & "Upper Neck: 305.00 K. Target: 295.00 K.", 10, "tbUpdate")
         BackTo("Place a piece of foam")

@@ -21,9 +21,9 @@ Public MustInherit Class WizardTest
         Environment.SetEnvironmentVariable("QDCAN_LOG", LogFile)
         MultiVuApplication.Settles = True
         MultiVuApplication.Temperature = 300.0
-        MultiVuApplication.TemperatureStatus = 1 'Stable
+        MultiVuApplication.TemperatureStatus = QDInstrumentBase.TemperatureStatus.Stable
         MultiVuApplication.Field = 10000.0
-        MultiVuApplication.FieldStatus = 4 'StableDriven
+        MultiVuApplication.FieldStatus = QDInstrumentBase.FieldStatus.StableDriven
         For Each name As String In {"DynacoolTempCtrl", "DynacoolMagnetCtrl", "DynacoolCryostatCtrl"}
             Dim service As New ServiceController(name)
             service.Start()
