@@ -455,9 +455,8 @@ Public Class MainFrm
             btnBack.Enabled = True
             SetMainText("No thermometers are selected to be calibrated. Please go back and select a different ThermCal xml initialization file.")
             MyDoEvents()
-            ' backState 0 sends Back to the first StateIndexes value, whatever state precedes this
-            ' one.
-            WaitForBackOrNext(backState:=0)
+            ' Back goes to PromptForIniFile, whatever state precedes this one.
+            WaitForBackOrNext(backState:=CalibrationData.StateIndexes.PromptForIniFile)
             Return
         End If
 
@@ -600,9 +599,9 @@ Public Class MainFrm
             SetMainTextWithNext("Please enter a non-blank value for the serial number(s)." & vbNewLine & vbNewLine _
                     & cd.GUISettings.SerialNumberInputInstructions)
             MyDoEvents()
-            ' Both targets are absolute positions in StateIndexes. Reordering that enum changes
-            ' where Back and Next lead from this screen.
-            WaitForBackOrNext(backState:=1, nextState:=4)
+            ' Both targets are fixed states: Back leads to the ini report and Next to this check
+            ' again.
+            WaitForBackOrNext(backState:=CalibrationData.StateIndexes.IniFileReport, nextState:=CalibrationData.StateIndexes.VerifySerialNumbers)
 
             If cd.CalTherm1.Enabled And cd.CalTherm1.SerialNumberInfo.Source = Thermometer.SerialNumberInfoClass.Sources.GUI Then
                 cd.CalTherm1.SerialNumberInfo.SerialNumber = tbInput1.Text
@@ -630,7 +629,7 @@ Public Class MainFrm
                                 cd.GUISettings.SetupInstructions)
         End If
         MyDoEvents()
-        WaitForBackOrNext(backState:=1)
+        WaitForBackOrNext(backState:=CalibrationData.StateIndexes.IniFileReport)
 
     End Sub
 
