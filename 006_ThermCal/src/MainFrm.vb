@@ -49,9 +49,7 @@ Public Class MainFrm
         Me.Icon = My.Resources.Thermometer_Snowflake
 
         'Set up MultiVu communications
-        Dim tmp As QdCan
-        tmp = QdCan.Instance(False)
-        tmp.numberOfAttempts = 5
+        QdCan.Instance(False).numberOfAttempts = 5
         ' The SROM pumps messages through this while it waits up to 10 s for ready.
         QDSROM.SROMComm.Instance().MyDoEventsMethod = AddressOf Application.DoEvents
 
