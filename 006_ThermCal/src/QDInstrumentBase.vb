@@ -238,24 +238,24 @@ Public MustInherit Class QDInstrumentBase
     Dim Status As Integer
 
     ' Set to True by any requested condition that is not met, and inverted on return.
-    Dim WaitConditionReachedValue As Boolean = False
+    Dim KeepWaiting As Boolean = False
 
     If WaitForTemperature Then
       GetTemperature(Temperature, Status)
-      If Status <> TemperatureStatus.Stable Then WaitConditionReachedValue = True
+      If Status <> TemperatureStatus.Stable Then KeepWaiting = True
     End If
 
     ' Either stable field mode counts, persistent or driven.
     If WaitForField Then
       GetField(Field, Status)
       If Status <> FieldStatus.StablePersistent And Status <> FieldStatus.StableDriven _
-        Then WaitConditionReachedValue = True
+        Then KeepWaiting = True
     End If
 
     If WaitForPosition Then
       ' The axis name is fixed, so only this axis is waited on.
       GetPosition("Horizontal Rotator", Position, Status)
-      If Status <> PositionStatus.AtTarget Then WaitConditionReachedValue = True
+      If Status <> PositionStatus.AtTarget Then KeepWaiting = True
     End If
 
     If WaitForChamber Then
@@ -269,11 +269,11 @@ Public MustInherit Class QDInstrumentBase
            And Status <> ChamberStatus.PumpContinuous _
            And Status <> ChamberStatus.VentContinuous _
       Then
-        WaitConditionReachedValue = True
+        KeepWaiting = True
       End If
     End If
 
-    Return Not WaitConditionReachedValue
+    Return Not KeepWaiting
   End Function
   ' end of TimeoutReached variable and associated code 
 #End Region
