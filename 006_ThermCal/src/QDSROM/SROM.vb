@@ -96,11 +96,11 @@ Namespace QDSROM
         Private Function IComparable_CompareTo(ByVal obj As Object) As Integer Implements IComparable.CompareTo
             Dim myKeyorder As KeyOrder
             ' obj must be an SROMKey.
-            Dim myKey As SROMKey = obj
+            Dim buddysKey As SROMKey = obj
             myKeyorder = ToKeyOrder()
-            Dim buddysKeyOrder As KeyOrder = myKey.ToKeyOrder
+            Dim buddysKeyOrder As KeyOrder = buddysKey.ToKeyOrder
             If (myKeyorder = KeyOrder.Other And buddysKeyOrder = KeyOrder.Other) Then
-                Return String.Compare(KeyName, myKey.KeyName)
+                Return String.Compare(KeyName, buddysKey.KeyName)
             End If
             If myKeyorder < buddysKeyOrder Then Return -1
             If myKeyorder > buddysKeyOrder Then Return 1
