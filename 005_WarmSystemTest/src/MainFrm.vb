@@ -59,7 +59,7 @@ Partial Public Class MainFrm
     Private Const PumpDownTimeoutSec As Double = 5 * 60
     ''' <summary>
     ''' Shared, so other classes can read the vent-up threshold without a form instance. It returns
-    ''' the private constant declared in MainFrm.2.vb.
+    ''' the private constant declared in MainFrm.CanVarsAndElectricalTests.vb.
     ''' </summary>
     Public Shared ReadOnly Property VentUpPressureTorr1() As Double
         Get
