@@ -138,7 +138,7 @@ Partial Public Class MainFrm
         CanList.Add("LEVEL_CONTROL_DONT_USE_MAX", 5, &H6070, 7, TCanType.U8, TCanAttr.WO)
         CanList.Add("LEVEL_CONTROL_USE_TWO_SLOPES", 5, &H6070, 9, TCanType.U8, TCanAttr.WO)
         CanList.Add("LEVEL_TOTAL_FLOW_POWER", 5, &H6070, 10, TCanType.F32, TCanAttr.WO)
-        CanList.Add("LEVEL_TOTAL_FLOW_POWER_READ", 5, &H6071, HIVACGAUGE_NODE_ID, TCanType.F32, TCanAttr.RO)
+        CanList.Add("LEVEL_TOTAL_FLOW_POWER_READ", 5, &H6071, 13, TCanType.F32, TCanAttr.RO)
         CanList.Add("LEVEL_CONTROL_EXECUTE", 5, &H6070, 6, TCanType.U8, TCanAttr.WO)
 
         CanList.Add("POT_HEATER_RESISTANCE", 5, &H6073, 7, TCanType.F32, TCanAttr.WO)
@@ -469,7 +469,7 @@ Partial Public Class MainFrm
             ' The pot heater readback is multiplied by 1000 and compared with 1000 / 50 = 20. A
             ' readback of exactly the 0.02 W setpoint gives 0.02 × 1000 = 20 against an expected
             ' 20, so the check works on 20 rather than 0.02.
-            If Not ProcessHeaterResult(heaterPower * VentUpPressureTorr, VentUpPressureTorr / 50.0, trPotHtr) Then errorCount += 1
+            If Not ProcessHeaterResult(heaterPower * 1000, 1000 / 50.0, trPotHtr) Then errorCount += 1
 
             'The impedance heater on the recirc cart is only supposed to be on at low power during vent and is removed from rails
             CanList.NamedItem("IMPEDANCE_HEATER_POWER").CanValue = LowHeaterSetpointWatts
@@ -478,7 +478,7 @@ Partial Public Class MainFrm
             CanList.NamedItem("IMPEDANCE_HEATER_POWER").CanValue = 0
             ' This uses the same scaling as the pot heater: a 0.02 W readback × 1000 = 20,
             ' compared with 1000 / 50 = 20.
-            If Not ProcessHeaterResult(heaterPower * VentUpPressureTorr, VentUpPressureTorr / 50.0, trImpedanceHtr) Then errorCount += 1
+            If Not ProcessHeaterResult(heaterPower * 1000, 1000 / 50.0, trImpedanceHtr) Then errorCount += 1
 
             '--- Third the level sensor ---
             lblElectricalStatus.Text = "Testing level sensor..."

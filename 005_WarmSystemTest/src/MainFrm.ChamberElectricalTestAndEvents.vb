@@ -314,9 +314,8 @@ Partial Public Class MainFrm
     Public Sub WaitAndDoEvents(ByVal WaitTimeSeconds As Integer)
         Dim i As Integer
         ' The loop makes 10 passes of about 100 ms per requested second, because 1000 / 100 = 10.
-        ' For example, 5 s gives 50 passes, plus the time spent handling events. The count depends
-        ' on CasePumpTargetPressureTorr staying at 100.
-        For i = 1 To WaitTimeSeconds * 1000 / CasePumpTargetPressureTorr
+        ' For example, 5 s gives 50 passes, plus the time spent handling events.
+        For i = 1 To WaitTimeSeconds * 1000 / 100
             Call MyDoEvents()
             Threading.Thread.Sleep(100)
         Next i

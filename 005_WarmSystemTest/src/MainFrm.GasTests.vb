@@ -102,7 +102,7 @@ Partial Public Class MainFrm
             While Not timedOut
                 MyDoEvents()
                 tankpressure = CanList.NamedItem("DUMP_PRESSURE").CanValue
-                If (tankpressure > VentUpPressureTorr1) Then Exit While
+                If (tankpressure > VentUpPressureTorr) Then Exit While
                 Thread.Sleep(100)
             End While
             timerForWaitingDuringTest.Stop()
@@ -128,7 +128,7 @@ Partial Public Class MainFrm
 
                 ' turn main flow on to 1000 slm since it is the standard flow 
                 CanList.NamedItem("CRYO_MFC_ENGAGE").CanValue = 0
-                CanList.NamedItem("CRYO_MFC_DIRECT_SET").CanValue = VentUpPressureTorr
+                CanList.NamedItem("CRYO_MFC_DIRECT_SET").CanValue = 1000
 
                 WaitAndDoEvents(90)
                 ' The readback is divided by 1000. The band below passes raw readings strictly
@@ -173,7 +173,7 @@ Partial Public Class MainFrm
                 Dim dumppostTorr As Double = CanList.NamedItem("DUMP_PRESSURE").CanValue
                 Dim annulusfinaltorr As Double = CanList.NamedItem("ANNULUS_PRESSURE").CanValue
                 '1/slm * cc * Torr
-                Dim flow As Double = ((annulusfinaltorr - annulusinittorr) / ChamberVentTarget * AnnulusVolumeCC) / 5 * ChamberVentTarget / ((dumppretorr + dumppostTorr) / 2)
+                Dim flow As Double = ((annulusfinaltorr - annulusinittorr) / 760 * AnnulusVolumeCC) / 5 * 760 / ((dumppretorr + dumppostTorr) / 2)
                 trMainFlow.Measured = Format(flow, "0.00")
 
                 'checks
@@ -492,7 +492,7 @@ Partial Public Class MainFrm
             casepressure = CanList.NamedItem("HIVAC_PRESSURE").CanValue
             CanList.NamedItem("CRYO_CASE_VALVE").CanValue = 0
             trCaseValveOperation.Measured = Format(casepressure, "0.0")
-            If casepressure < ChamberPumpTimeoutSec And casepressure > 80 Then
+            If casepressure < 120 And casepressure > 80 Then
                 trCaseValveOperation.Success = TriState.True
             Else
                 trCaseValveOperation.Success = TriState.False

@@ -58,15 +58,6 @@ Partial Public Class MainFrm
     ''' </summary>
     Private Const PumpDownTimeoutSec As Double = 5 * 60
     ''' <summary>
-    ''' Shared, so other classes can read the vent-up threshold without a form instance. It returns
-    ''' the private constant declared in MainFrm.CanVarsAndElectricalTests.vb.
-    ''' </summary>
-    Public Shared ReadOnly Property VentUpPressureTorr1() As Double
-        Get
-            Return VentUpPressureTorr
-        End Get
-    End Property
-    ''' <summary>
     ''' 180 s.
     ''' </summary>
     Private Const VentUpTimeoutSec As Double = 3 * 60
@@ -261,8 +252,8 @@ Partial Public Class MainFrm
         trTankEvac.ToolTipText = EvacCircTip
 
         trTankFill.TestName = "Tank Pressure (Torr)"
-        ' Reads through the shared property; the text becomes "> 1000.0".
-        trTankFill.Expected = "> " & Format(VentUpPressureTorr1, "0.0")
+        ' The text becomes "> 1000.0".
+        trTankFill.Expected = "> " & Format(VentUpPressureTorr, "0.0")
         trTankFill.ToolTipText = FillCircTip
 
         ' Main flow text is built in a separate method rather than inline like the other rows.
@@ -280,7 +271,7 @@ Partial Public Class MainFrm
         trGaugeAtmCal.ToolTipText = GaugeAtmCalTip
 
         trCaseValveOperation.TestName = "Pressure (Torr)"
-        trCaseValveOperation.Expected = ExpectedTextUsingRange(80, ChamberPumpTimeoutSec, "0.0")
+        trCaseValveOperation.Expected = ExpectedTextUsingRange(80, 120, "0.0")
         trCaseValveOperation.ToolTipText = EvacCaseChamberTip
 
         trEvacChamber1.TestName = "Pressure (Torr)"
