@@ -60,7 +60,7 @@ Public Class ImpedanceFlowForm
             Me.lblStatus.Text = "Setting up Cryostat Controller for test..."
             MainFrm.MyDoEvents()
             MainFrm.CanList.NamedItem("HEARTBEAT_TIMEOUT_SET").CanValue = -1   'disable the cryocooler heartbeat so it will not shutdown during the test.
-            TheCan.SetOperational(5)
+            TheCan.SetOperational(MainFrm.CRYO_NODE_ID)
 
             Me.lblStatus.Text = "Evacuating the annulus and CFE. This may take up to " & Format(PumpDownTimeoutSec / 60, "0") & " minutes."
             MainFrm.MyDoEvents()

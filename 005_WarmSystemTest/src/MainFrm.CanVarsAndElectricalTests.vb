@@ -303,7 +303,7 @@ Partial Public Class MainFrm
             Dim compressorState As TCompressorStatus
             ' This uses the same node, index, subindex and S8 type as the COMPRESSOR_STATUS list
             ' entry. The signed byte is cast straight to TCompressorStatus.
-            compressorState = CType(canUtility.ReadSDO(5, &H6600, 2, TCanType.S8), TCompressorStatus)
+            compressorState = CType(canUtility.ReadSDO(CRYO_NODE_ID, &H6600, 2, TCanType.S8), TCompressorStatus)
 
             trCompressor.Measured = CompressorStatusString(compressorState)
             If compressorState = TCompressorStatus.OffNoError Then
@@ -325,7 +325,7 @@ Partial Public Class MainFrm
             ' Both branches set the same bounds. The charge test passes only for a reading
             ' strictly above 239 and strictly below 247, and highBoundPSI holds the smaller of the
             ' two figures.
-            If CType(canUtility.ReadSDO(3, &H6A00, 1, TCanType.S16), Int16) > 55 Then
+            If CType(canUtility.ReadSDO(TCM_NODE_ID, &H6A00, 1, TCanType.S16), Int16) > 55 Then
                 'The function polls a thermometer in the TCM
                 'if block temp is over 55 degrees C 
                 highBoundPSI = 239.0
@@ -342,7 +342,7 @@ Partial Public Class MainFrm
             Dim chargePressure As Single
             ' This object (node 5, &H6700, subindex 5) is read as an unsigned 16-bit value, so the
             ' reading is a whole number before it becomes a Single.
-            chargePressure = CType(canUtility.ReadSDO(5, &H6700, 5, TCanType.U16), Single)
+            chargePressure = CType(canUtility.ReadSDO(CRYO_NODE_ID, &H6700, 5, TCanType.U16), Single)
             trCompressorCharge.Measured = Format(chargePressure, "0") ' format as PSI unit
 
 
@@ -429,11 +429,11 @@ Partial Public Class MainFrm
             ' The timeout is written before SetOperational. It is set back to 60 only at the end
             ' of the run.
             CanList.NamedItem("HEARTBEAT_TIMEOUT_SET").CanValue = -1 'disable blanket 60 sec timeout until circulation starts
-            canUtility.SetOperational(5) ' -- Put the CRYO Cryostat Controller into operational mode. 
+            canUtility.SetOperational(CRYO_NODE_ID) ' -- Put the CRYO Cryostat Controller into operational mode. 
 
             CanList.NamedItem("FIRST_STAGE_TEMP_EXECUTE").CanValue = 0
-            CanList.NamedItem("FIRST_STAGE_HEATER_POWER").CanValue = 2.0
-            WaitAndDoEvents(2)
+            CanList.NamedItem("FIRST_STAGE_HEATER_POWER").CanValue = HeaterSetpointWatts
+            WaitAndDoEvents(HeaterStabilizationWaitSec)
             Dim heaterPower As Double
             heaterPower = CanList.NamedItem("FIRST_STAGE_HEATER_POWER").CanValue
             ' The setpoint goes back to 0 before the result is judged, so the heater is already
@@ -442,28 +442,28 @@ Partial Public Class MainFrm
             CanList.NamedItem("FIRST_STAGE_HEATER_POWER").CanValue = 0
             ' We don't need to do sum-of-squares adding based on the stats done in March of 09.
             ' 2.0 watts is above the zero point
-            If Not ProcessHeaterResult(heaterPower, 2.0, trHtr1) Then errorCount += 1
+            If Not ProcessHeaterResult(heaterPower, HeaterSetpointWatts, trHtr1) Then errorCount += 1
 
             CanList.NamedItem("SECOND_STAGE_TEMP_EXECUTE").CanValue = 0
-            CanList.NamedItem("SECOND_STAGE_HEATER_POWER").CanValue = 2.0
-            WaitAndDoEvents(2)
+            CanList.NamedItem("SECOND_STAGE_HEATER_POWER").CanValue = HeaterSetpointWatts
+            WaitAndDoEvents(HeaterStabilizationWaitSec)
             heaterPower = CanList.NamedItem("SECOND_STAGE_HEATER_POWER").CanValue
             CanList.NamedItem("SECOND_STAGE_HEATER_POWER").CanValue = 0
             ' We don't need to do sum-of-squares adding based on the stats done in March of 09.
             ' 2.0 watts is above the zero point 
-            If Not ProcessHeaterResult(heaterPower, 2.0, trHtr2) Then errorCount += 1
+            If Not ProcessHeaterResult(heaterPower, HeaterSetpointWatts, trHtr2) Then errorCount += 1
 
-            CanList.NamedItem("CRYOPUMP_HEATER_POWER").CanValue = 2.0
-            WaitAndDoEvents(2)
+            CanList.NamedItem("CRYOPUMP_HEATER_POWER").CanValue = HeaterSetpointWatts
+            WaitAndDoEvents(HeaterStabilizationWaitSec)
             heaterPower = CanList.NamedItem("CRYOPUMP_HEATER_POWER").CanValue
             CanList.NamedItem("CRYOPUMP_HEATER_POWER").CanValue = 0
 
             'light weight regen heater for recirc chamber
-            If Not ProcessHeaterResult(heaterPower, 2.0, trRegenHeat) Then errorCount += 1
+            If Not ProcessHeaterResult(heaterPower, HeaterSetpointWatts, trRegenHeat) Then errorCount += 1
             CanList.NamedItem("LEVEL_CONTROL_EXECUTE").CanValue = 0
             'level sensor (recirc vol heater) and pot heater 
             CanList.NamedItem("POT_HEATER_POWER").CanValue = LowHeaterSetpointWatts
-            WaitAndDoEvents(2)
+            WaitAndDoEvents(HeaterStabilizationWaitSec)
             heaterPower = CanList.NamedItem("POT_HEATER_POWER").CanValue
             CanList.NamedItem("POT_HEATER_POWER").CanValue = 0
             ' The pot heater readback is multiplied by 1000 and compared with 1000 / 50 = 20. A
@@ -473,7 +473,7 @@ Partial Public Class MainFrm
 
             'The impedance heater on the recirc cart is only supposed to be on at low power during vent and is removed from rails
             CanList.NamedItem("IMPEDANCE_HEATER_POWER").CanValue = LowHeaterSetpointWatts
-            WaitAndDoEvents(2)
+            WaitAndDoEvents(HeaterStabilizationWaitSec)
             heaterPower = CanList.NamedItem("IMPEDANCE_HEATER_POWER").CanValue
             CanList.NamedItem("IMPEDANCE_HEATER_POWER").CanValue = 0
             ' This uses the same scaling as the pot heater: a 0.02 W readback × 1000 = 20,
@@ -508,7 +508,7 @@ Partial Public Class MainFrm
             ' The level sensor passes only strictly between 5.4 and 6.6 pF, which is 6.0 pF within
             ' 10%. A reading outside that range counts one failure and the run goes on to the
             ' summary.
-            If levelSensorCapacitance > 5.4 And levelSensorCapacitance < 6.6000000000000005 Then
+            If levelSensorCapacitance > LevelSensorTypicalCapacitancepF * (1 - LevelSensorTolerancePct / 100) And levelSensorCapacitance < LevelSensorTypicalCapacitancepF * (1 + LevelSensorTolerancePct / 100) Then
                 trLevelSensor.Success = TriState.True
             Else
                 trLevelSensor.Success = TriState.False

@@ -71,8 +71,8 @@ Partial Public Class MainFrm
             Call MyDoEvents()
             ' Node 3 is the node reported as the TCM in GetSerialNumbers. It is put
             ' pre-operational before the initialize write and switched to operational at
-            ' SetOperational(3).
-            q.SetPreOperational(3)
+            ' SetOperational(TCM_NODE_ID).
+            q.SetPreOperational(TCM_NODE_ID)
 
             'initialize the TCM
             CanList.NamedItem("INITIALIZE_TEMPERATURE_CONTROL").CanValue = 1
@@ -101,7 +101,7 @@ Partial Public Class MainFrm
             'switch to operational mode
             lblChamberElectricalStatus.Text = "Turning on the bridges..."
             MyDoEvents()
-            q.SetOperational(3)
+            q.SetOperational(TCM_NODE_ID)
 
             'turn on the bridges so we can read the temperature
             CanList.NamedItem("BLOCK_EXCITATION_UVOLTS").CanValue = 10000.0
@@ -146,33 +146,33 @@ Partial Public Class MainFrm
             lblChamberElectricalStatus.Text = "Testing heaters..."
             Call MyDoEvents()
             CanList.NamedItem("BLOCK_HEATER_MODE").CanValue = THeaterMode.DiagOutputOn
-            CanList.NamedItem("BLOCK_HEATER_POWER_SETPOINT").CanValue = 2.0
-            Call WaitAndDoEvents(2)
+            CanList.NamedItem("BLOCK_HEATER_POWER_SETPOINT").CanValue = HeaterSetpointWatts
+            Call WaitAndDoEvents(HeaterStabilizationWaitSec)
             Dim BlockHeaterPower As Double = CanList.NamedItem("BLOCK_HEATER_POWER").CanValue
             ' The setpoint is zeroed before the result is judged. The heater is therefore driven
             ' only for about the 2 s wait, whatever the outcome.
             CanList.NamedItem("BLOCK_HEATER_POWER_SETPOINT").CanValue = 0
-            If Not ProcessHeaterResult(BlockHeaterPower, 2, trBlockH) Then
+            If Not ProcessHeaterResult(BlockHeaterPower, HeaterSetpointWatts, trBlockH) Then
                 errorCount += 1
             End If
 
             'run neck heater test
             CanList.NamedItem("NECK_HEATER_MODE").CanValue = THeaterMode.DiagOutputOn
-            CanList.NamedItem("NECK_HEATER_POWER_SETPOINT").CanValue = 2.0
-            Call WaitAndDoEvents(2)
+            CanList.NamedItem("NECK_HEATER_POWER_SETPOINT").CanValue = HeaterSetpointWatts
+            Call WaitAndDoEvents(HeaterStabilizationWaitSec)
             Dim NeckHeaterPower As Double = CanList.NamedItem("NECK_HEATER_POWER").CanValue
             CanList.NamedItem("NECK_HEATER_POWER_SETPOINT").CanValue = 0
-            If Not ProcessHeaterResult(NeckHeaterPower, 2, trNeckH) Then
+            If Not ProcessHeaterResult(NeckHeaterPower, HeaterSetpointWatts, trNeckH) Then
                 errorCount += 1
             End If
 
             'run high neck heater test
             CanList.NamedItem("UPPER_NECK_HEATER_MODE").CanValue = THeaterMode.DiagOutputOn
-            CanList.NamedItem("UPPER_NECK_HEATER_POWER_SETPOINT").CanValue = 2.0
-            Call WaitAndDoEvents(2)
+            CanList.NamedItem("UPPER_NECK_HEATER_POWER_SETPOINT").CanValue = HeaterSetpointWatts
+            Call WaitAndDoEvents(HeaterStabilizationWaitSec)
             Dim HighNeckHeaterPower As Double = CanList.NamedItem("UPPER_NECK_HEATER_POWER").CanValue
             CanList.NamedItem("UPPER_NECK_HEATER_POWER_SETPOINT").CanValue = 0
-            If Not ProcessHeaterResult(HighNeckHeaterPower, 2, trHighNeckH) Then
+            If Not ProcessHeaterResult(HighNeckHeaterPower, HeaterSetpointWatts, trHighNeckH) Then
                 errorCount += 1
             End If
 
@@ -587,14 +587,14 @@ Partial Public Class MainFrm
 
         Try
             'try to get the cabinet SN
-            q.AddNode(5)
+            q.AddNode(CRYO_NODE_ID)
             ' Node 5 supplies both the cabinet and cryostat numbers, and node 3 both the chamber
             ' and TCM numbers. The second argument tells them apart.
-            sn = "Cabinet SN: " & sromIn.readSROMKey(5, 1, "Header:Serial_Number")
+            sn = "Cabinet SN: " & sromIn.readSROMKey(CRYO_NODE_ID, 1, "Header:Serial_Number")
         Catch ex As SROMException
             sn = "Cabinet SN: not found."
         Catch ex As CANException
-            sn = "Cabinet SN: cryostat controller (node " & 5 & ") not found."
+            sn = "Cabinet SN: cryostat controller (node " & CRYO_NODE_ID & ") not found."
         Finally
             ' The label is always overwritten, even on failure, so a serial number from an earlier
             ' run never stays on screen.
@@ -603,36 +603,36 @@ Partial Public Class MainFrm
 
         Try
             'try to get the cryostat SN
-            q.AddNode(5)
-            sn = "Cryostat SN: " & sromIn.readSROMKey(5, 2, "Header:Serial_Number")
+            q.AddNode(CRYO_NODE_ID)
+            sn = "Cryostat SN: " & sromIn.readSROMKey(CRYO_NODE_ID, 2, "Header:Serial_Number")
         Catch ex As SROMException
             sn = "Cryostat SN: not found."
         Catch ex As CANException
-            sn = "Cryostat SN: cryostat controller (node " & 5 & ") not found."
+            sn = "Cryostat SN: cryostat controller (node " & CRYO_NODE_ID & ") not found."
         Finally
             lblCryostatSN.Text = sn
         End Try
 
         Try
             'try to get the sample chamber SN
-            q.AddNode(3)
-            sn = "Sample Chamber SN: " & sromIn.readSROMKey(3, 2, "Header:Serial_Number")
+            q.AddNode(TCM_NODE_ID)
+            sn = "Sample Chamber SN: " & sromIn.readSROMKey(TCM_NODE_ID, 2, "Header:Serial_Number")
         Catch ex As SROMException
             sn = "Sample Chamber SN: not found."
         Catch ex As CANException
-            sn = "Sample Chamber SN: TCM (node " & 3 & ") not found."
+            sn = "Sample Chamber SN: TCM (node " & TCM_NODE_ID & ") not found."
         Finally
             lblChamberSN.Text = sn
         End Try
 
         Try
             'try to get the TCM SN
-            q.AddNode(3)
-            sn = "TCM SN: " & sromIn.readSROMKey(3, 1, "Header:Serial_Number")
+            q.AddNode(TCM_NODE_ID)
+            sn = "TCM SN: " & sromIn.readSROMKey(TCM_NODE_ID, 1, "Header:Serial_Number")
         Catch ex As SROMException
             sn = "TCM SN: not found."
         Catch ex As CANException
-            sn = "TCM SN: TCM (node " & 3 & ") not found."
+            sn = "TCM SN: TCM (node " & TCM_NODE_ID & ") not found."
         Finally
             lblTcmSN.Text = sn
         End Try
@@ -690,12 +690,12 @@ Partial Public Class MainFrm
         ' True selects main loop circulation; False selects the impedance flow test.
         If runMainLoopCirculationNotImpedanceFlowTest Then
             trMainFlow.TestName = "Main Flow (slpm)"
-            trMainFlow.Expected = ExpectedTextUsingRange(0.9, 1.1, "0.00")
+            trMainFlow.Expected = ExpectedTextUsingRange(MainFlowSetSLPM * (1 - MainFlowTolerancePct / 100), MainFlowSetSLPM * (1 + MainFlowTolerancePct / 100), "0.00")
             trMainFlow.ToolTipText = CircLoopTip
             lblFlow.Text = "Main Loop Circulation:"
         Else
             trMainFlow.TestName = "Flow Rate (sccm)"
-            trMainFlow.Expected = ExpectedTextUsingRange(1.35, 2.1500000000000004, "0.00")
+            trMainFlow.Expected = ExpectedTextUsingRange(TypicalImpedanceFlowSCCM * (1 - ImpedanceFlowTolPct / 100), TypicalImpedanceFlowSCCM * (1 + ImpedanceFlowTolPct / 100), "0.00")
             trMainFlow.ToolTipText = "Simple fix: impedance indium joint."
             lblFlow.Text = "Impedance Flow Rate:"
         End If

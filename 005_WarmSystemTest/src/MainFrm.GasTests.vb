@@ -30,7 +30,7 @@ Partial Public Class MainFrm
             ' -1 switches the heartbeat timeout off for the length of the test. Only the success
             ' path restores it to 60, further down.
             CanList.NamedItem("HEARTBEAT_TIMEOUT_SET").CanValue = -1
-            canBus.SetOperational(5)
+            canBus.SetOperational(CRYO_NODE_ID)
 
             ' ---- VENT CIRCULATION LOOP --------------------------------------------------------
             If CanList.NamedItem("DUMP_PRESSURE").CanValue < 20 Then
@@ -42,10 +42,10 @@ Partial Public Class MainFrm
 
 
             'Diable Heartbeat
-            lblCircStatus.Text = "Evacuating circulation loop. This may take up to " & Format(5, "0") & " minutes."
+            lblCircStatus.Text = "Evacuating circulation loop. This may take up to " & Format(PumpDownTimeoutSec / 60, "0") & " minutes."
             MyDoEvents()
             CanList.NamedItem("HEARTBEAT_TIMEOUT_SET").CanValue = -1
-            canBus.SetOperational(5)
+            canBus.SetOperational(CRYO_NODE_ID)
             CanList.NamedItem("CIRCULATION_LOOP_STATE").CanValue = TCirculationLoopSettings.PumpCircLoop
 
             ' make sure isolation valve is closed and close MFC flapper to unimpeded flow while evacuating (this was to check whether it works. It does.)
@@ -59,7 +59,7 @@ Partial Public Class MainFrm
             CanList.NamedItem("CRYO_MFC_DIRECT_SET").CanValue = 5000
 
             ' 300 s matches the "5 minutes" in the status text above. Keep the two in step.
-            StartTimerForWaitingDuringTest(300)
+            StartTimerForWaitingDuringTest(PumpDownTimeoutSec)
             Dim annuluspressure As Double
             Dim tankpressure As Double
             ' Ends as soon as both annulus and dump read under 10, or when timedOut becomes true.
@@ -68,7 +68,7 @@ Partial Public Class MainFrm
                 MyDoEvents()
                 annuluspressure = CanList.NamedItem("ANNULUS_PRESSURE").CanValue
                 tankpressure = CanList.NamedItem("DUMP_PRESSURE").CanValue
-                If ((annuluspressure) < 10) And (tankpressure < 10) Then Exit While
+                If ((annuluspressure) < PumpDownPressureTorr) And (tankpressure < PumpDownPressureTorr) Then Exit While
                 Thread.Sleep(100)
             End While
             timerForWaitingDuringTest.Stop()
@@ -93,12 +93,12 @@ Partial Public Class MainFrm
 
             'Fill up container
             'Fill up limiting to 1000 Torr in dump pressure
-            lblCircStatus.Text = "Filling circulation loop. This may take up to " & Format(3, "0") & " minutes."
+            lblCircStatus.Text = "Filling circulation loop. This may take up to " & Format(VentUpTimeoutSec / 60, "0") & " minutes."
             MyDoEvents()
             CanList.NamedItem("CIRCULATION_LOOP_STATE").CanValue = TCirculationLoopSettings.VentCircLoop
 
             ' 180 s matches the "3 minutes" in the status text.
-            StartTimerForWaitingDuringTest(180)
+            StartTimerForWaitingDuringTest(VentUpTimeoutSec)
             While Not timedOut
                 MyDoEvents()
                 tankpressure = CanList.NamedItem("DUMP_PRESSURE").CanValue
@@ -130,12 +130,12 @@ Partial Public Class MainFrm
                 CanList.NamedItem("CRYO_MFC_ENGAGE").CanValue = 0
                 CanList.NamedItem("CRYO_MFC_DIRECT_SET").CanValue = 1000
 
-                WaitAndDoEvents(90)
+                WaitAndDoEvents(MainFlowWaitTimeSec)
                 ' The readback is divided by 1000. The band below passes raw readings strictly
                 ' between 900 and 1100, e.g. 1040 -> 1.04 passes.
                 Dim flow As Double = CanList.NamedItem("CRYO_FLOW_READBACK").CanValue / 1000
                 trMainFlow.Measured = Format(flow, "0.00")
-                If flow < 1.1 And flow > 0.9 Then
+                If flow < MainFlowSetSLPM * (1 + MainFlowTolerancePct / 100) And flow > MainFlowSetSLPM * (1 - MainFlowTolerancePct / 100) Then
                     trMainFlow.Success = TriState.True
                 Else
                     trMainFlow.Success = TriState.False
@@ -169,7 +169,7 @@ Partial Public Class MainFrm
                 Dim dumppretorr As Double = CanList.NamedItem("DUMP_PRESSURE").CanValue
                 Dim annulusinittorr As Double = CanList.NamedItem("ANNULUS_PRESSURE").CanValue
                 'Wait some time
-                WaitAndDoEvents(300)
+                WaitAndDoEvents(ImpedanceMeaurementWaitTimeSec)
                 Dim dumppostTorr As Double = CanList.NamedItem("DUMP_PRESSURE").CanValue
                 Dim annulusfinaltorr As Double = CanList.NamedItem("ANNULUS_PRESSURE").CanValue
                 '1/slm * cc * Torr
@@ -177,7 +177,7 @@ Partial Public Class MainFrm
                 trMainFlow.Measured = Format(flow, "0.00")
 
                 'checks
-                If flow < 2.1500000000000004 And flow > 1.35 Then
+                If flow < TypicalImpedanceFlowSCCM * (1 + ImpedanceFlowTolPct / 100) And flow > TypicalImpedanceFlowSCCM * (1 - ImpedanceFlowTolPct / 100) Then
                     trMainFlow.Success = TriState.True
                 Else
                     trMainFlow.Success = TriState.False
@@ -316,13 +316,13 @@ Partial Public Class MainFrm
             MyDoEvents()
             CanList.NamedItem("CHAMBER_COMMAND").CanValue = TChamberGasSettings.PumpContinuous
             WaitAndDoEvents(60)
-            If Not WaitForPressureBelowTarget(10, 120, "evacuating chamber for gauge atmospheric calibration") Then Throw New TestFailedException
+            If Not WaitForPressureBelowTarget(ChamberPumpTarget, ChamberPumpTimeoutSec, "evacuating chamber for gauge atmospheric calibration") Then Throw New TestFailedException
             CanList.NamedItem("CRYO_FLUSH_VALVE").CanValue = 0 ' Close purge valve
             WaitAndDoEvents(2)
             CanList.NamedItem("CRYO_HE_VENT_VALVE").CanValue = 1 ' open vent line
             WaitAndDoEvents(5)
             ' Venting counts as done only above ChamberVentTarget, 760.
-            If Not WaitForPressureAboveTarget(ChamberVentTarget, 60, "venting chamber for gauge atmospheric calibration") Then Throw New TestFailedException
+            If Not WaitForPressureAboveTarget(ChamberVentTarget, ChamberVentTimeout, "venting chamber for gauge atmospheric calibration") Then Throw New TestFailedException
             CanList.NamedItem("CRYO_HE_VENT_VALVE").CanValue = 0  ' close chamber vent line
             WaitAndDoEvents(5)
             CanList.NamedItem("CRYO_FLUSH_VALVE").CanValue = 1       ' Open purge valve
@@ -332,7 +332,7 @@ Partial Public Class MainFrm
         MyDoEvents()
         CanList.NamedItem("CHAMBER_COMMAND").CanValue = TChamberGasSettings.PumpContinuous
         WaitAndDoEvents(60)
-        If Not WaitForPressureBelowTarget(10, 120, "evacuating chamber for gauge atmospheric calibration") Then Throw New TestFailedException
+        If Not WaitForPressureBelowTarget(ChamberPumpTarget, ChamberPumpTimeoutSec, "evacuating chamber for gauge atmospheric calibration") Then Throw New TestFailedException
         ' The reported value is the pressure after the final pump-down, before the purge and
         ' isolation valves close.
         Dim press As Double = CanList.NamedItem("HIVAC_PRESSURE").CanValue
@@ -367,7 +367,7 @@ Partial Public Class MainFrm
             ' ---- SETUP ------------------------------------------------------------------------
             lblChamberGasStatus.Text = "Setting up Cryostat Controller for test..."
             CanList.NamedItem("HEARTBEAT_TIMEOUT_SET").CanValue = -1
-            canBus.SetOperational(5)
+            canBus.SetOperational(CRYO_NODE_ID)
 
 
             ' --- Calibrate gauge to atmosphere
@@ -417,7 +417,7 @@ Partial Public Class MainFrm
             End If
 
             'Pump down case
-            lblChamberGasStatus.Text = "Evacuating case. This may take up to " & Format(10, "0") & " minutes."
+            lblChamberGasStatus.Text = "Evacuating case. This may take up to " & Format(CasePumpTimeoutSec / 60, "0") & " minutes."
             MyDoEvents()
 
             ' start pumping chamber using Chamber pump
@@ -433,7 +433,7 @@ Partial Public Class MainFrm
             WaitAndDoEvents(5)
 
             ' 600 s matches the "10 minutes" in the status text.
-            StartTimerForWaitingDuringTest(600)
+            StartTimerForWaitingDuringTest(CasePumpTimeoutSec)
 
             While Not timedOut
                 MyDoEvents()
@@ -453,7 +453,7 @@ Partial Public Class MainFrm
                 Throw New TestFailedException
             End If
 
-            lblChamberGasStatus.Text = "Evacuating chamber. This may take up to " & Format(2, "0") & " minutes."
+            lblChamberGasStatus.Text = "Evacuating chamber. This may take up to " & Format(ChamberPumpTimeoutSec / 60, "0") & " minutes."
             MyDoEvents()
 
             ' close case pump line and open isolation valve
@@ -465,12 +465,12 @@ Partial Public Class MainFrm
             WaitAndDoEvents(20)
 
             ' start pumping chamber again
-            StartTimerForWaitingDuringTest(120)
+            StartTimerForWaitingDuringTest(ChamberPumpTimeoutSec)
 
             While Not timedOut
                 MyDoEvents()
                 casepressure = CanList.NamedItem("HIVAC_PRESSURE").CanValue
-                If casepressure < 10 Then Exit While
+                If casepressure < ChamberPumpTarget Then Exit While
                 Thread.Sleep(100)
             End While
             timerForWaitingDuringTest.Stop()
@@ -492,7 +492,7 @@ Partial Public Class MainFrm
             casepressure = CanList.NamedItem("HIVAC_PRESSURE").CanValue
             CanList.NamedItem("CRYO_CASE_VALVE").CanValue = 0
             trCaseValveOperation.Measured = Format(casepressure, "0.0")
-            If casepressure < 120 And casepressure > 80 Then
+            If casepressure < CasePumpTargetPressureTorr * (1 + CaseValveTestPressureTolPct / 100) And casepressure > CasePumpTargetPressureTorr * (1 - CaseValveTestPressureTolPct / 100) Then
                 trCaseValveOperation.Success = TriState.True
             Else
                 trCaseValveOperation.Success = TriState.False
@@ -507,7 +507,7 @@ Partial Public Class MainFrm
             WaitAndDoEvents(2)
             CanList.NamedItem("CRYO_HE_VENT_VALVE").CanValue = 1
             WaitAndDoEvents(5)
-            StartTimerForWaitingDuringTest(60)
+            StartTimerForWaitingDuringTest(ChamberVentTimeout)
             While Not timedOut
                 MyDoEvents()
                 casepressure = CanList.NamedItem("HIVAC_PRESSURE").CanValue
@@ -534,25 +534,25 @@ Partial Public Class MainFrm
                 CanList.NamedItem("CRYO_HIVAC_VALVE_OPEN_CLOSE").CanValue = 0
                 WaitAndDoEvents(20)
 
-                lblChamberGasStatus.Text = "Evacuating chamber to test for high vacuum valve operation. This may take up to " & Format(2, "0") & " minutes."
+                lblChamberGasStatus.Text = "Evacuating chamber to test for high vacuum valve operation. This may take up to " & Format(ChamberPumpTimeoutSec / 60, "0") & " minutes."
                 MyDoEvents()
                 CanList.NamedItem("CHAMBER_COMMAND").CanValue = TChamberGasSettings.PumpContinuous
                 WaitAndDoEvents(10)
 
                 ' 120 s matches the "2 minutes" in the status text.
-                StartTimerForWaitingDuringTest(120)
+                StartTimerForWaitingDuringTest(ChamberPumpTimeoutSec)
 
                 While Not timedOut
                     MyDoEvents()
                     casepressure = CanList.NamedItem("HIVAC_PRESSURE").CanValue
-                    If casepressure < 10 Then Exit While
+                    If casepressure < ChamberPumpTarget Then Exit While
                     Thread.Sleep(100)
                 End While
                 timerForWaitingDuringTest.Stop()
                 trEvacChamber2.Measured = Format(casepressure, "0.0")
                 ' Decides on the last reading rather than on timedOut. A reading below 10 still
                 ' passes even if the timer fired.
-                If casepressure < 10 Then
+                If casepressure < ChamberPumpTarget Then
                     trEvacChamber2.Success = TriState.True
                 Else
                     trEvacChamber2.Success = TriState.False
@@ -573,7 +573,7 @@ Partial Public Class MainFrm
                 trHighVacValve.Measured = Format(casepressure, "0.0")
 
                 ' Passes only strictly between 100 and 200. Exactly 100 or 200 fails.
-                If casepressure < 200 And casepressure > 100.00000000000001 Then
+                If casepressure < TypicalChamberPressureAfterFillingFromCryopumpTorr * (1 + ChamberPressureAfterFillingFromCryopumpTolPct / 100) And casepressure > TypicalChamberPressureAfterFillingFromCryopumpTorr * (1 - ChamberPressureAfterFillingFromCryopumpTolPct / 100) Then
                     trHighVacValve.Success = TriState.True
                 Else
                     trHighVacValve.Success = TriState.False

@@ -271,7 +271,7 @@ Partial Public Class MainFrm
         trGaugeAtmCal.ToolTipText = GaugeAtmCalTip
 
         trCaseValveOperation.TestName = "Pressure (Torr)"
-        trCaseValveOperation.Expected = ExpectedTextUsingRange(80, 120, "0.0")
+        trCaseValveOperation.Expected = ExpectedTextUsingRange(CasePumpTargetPressureTorr * (1 - CaseValveTestPressureTolPct / 100), CasePumpTargetPressureTorr * (1 + CaseValveTestPressureTolPct / 100), "0.0")
         trCaseValveOperation.ToolTipText = EvacCaseChamberTip
 
         trEvacChamber1.TestName = "Pressure (Torr)"
@@ -287,7 +287,7 @@ Partial Public Class MainFrm
         trEvacChamber2.ToolTipText = EvacCaseChamberTip
 
         trHighVacValve.TestName = "Pressure (Torr)"
-        trHighVacValve.Expected = ExpectedTextUsingRange(100.00000000000001, 200, "0")
+        trHighVacValve.Expected = ExpectedTextUsingRange(TypicalChamberPressureAfterFillingFromCryopumpTorr * (1 - ChamberPressureAfterFillingFromCryopumpTolPct / 100), TypicalChamberPressureAfterFillingFromCryopumpTorr * (1 + ChamberPressureAfterFillingFromCryopumpTolPct / 100), "0")
         trHighVacValve.ToolTipText = HighVacValveTestTip
 
         'Sample chamber electrical tests
