@@ -146,7 +146,6 @@ Public Class CanVarReader
     ' read CAN value from device and put into cache
     ' return success or failure
     Public Function ReadIntoCache(ByVal SDOName As String, Optional NodeIDToMatch As Integer = 0) As Boolean
-        Dim ReadSW As New Stopwatch
 
         If CanCache.Contains(SDOName) Then
             Dim TheSDO As CanVar = CanList.NamedItem(SDOName)

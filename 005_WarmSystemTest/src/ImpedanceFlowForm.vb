@@ -209,7 +209,6 @@ Public Class ImpedanceFlowForm
     End Sub
 
     Private Sub SaveImpedanceFormAsPdf()
-        Dim myform As Control
         Dim FileName As String
 
         If Not Directory.Exists(MainFrm.PDF_PATH_BASE) Then
@@ -223,8 +222,7 @@ Public Class ImpedanceFlowForm
 
         Me.lblPdfSaved.Text = "PDF saved to" & ControlChars.NewLine & FileName
 
-        myform = DirectCast(Me, Control)
-        Utils.SaveFormToPdf(myform, True, False, True, FileName)
+        Utils.SaveFormToPdf(Me, True, False, True, FileName)
 
     End Sub
 

@@ -342,7 +342,7 @@ Partial Public Class MainFrm
             Dim chargePressure As Single
             ' This object (node 5, &H6700, subindex 5) is read as an unsigned 16-bit value, so the
             ' reading is a whole number before it becomes a Single.
-            chargePressure = CType(canUtility.ReadSDO(CRYO_NODE_ID, &H6700, 5, TCanType.U16), Single)
+            chargePressure = canUtility.ReadSDO(CRYO_NODE_ID, &H6700, 5, TCanType.U16)
             trCompressorCharge.Measured = Format(chargePressure, "0") ' format as PSI unit
 
 
