@@ -20,7 +20,7 @@ Public Class QDSROM
 
     Private nodeID As Long
 
-    ' Use these to lock QvCan to invisible batch writes during read or write in case
+    ' Use these to lock QdCan to invisible batch writes during read or write in case
     ' of a later delete command. Don't want to hog the whole of runtime if anyone wants to watch.
     Public MyDoEventsMethod As QdCan.MyDoEventsDelegate
     Private WithEvents loopTimer As Timers.Timer
@@ -67,7 +67,6 @@ Public Class QDSROM
     ' Entry point for deleting an individual key
     Public Sub deleteSROMKey(ByVal node As Long, ByVal SROMNumber As Integer, ByVal keyNameToDelete As String)
 
-        Dim canCard As QdCan = QdCan.Instance
 
         nodeID = node
         selectSROM(SROMNumber)
@@ -140,7 +139,6 @@ Public Class QDSROM
     ' Entry point for writing individual keys
     Public Sub writeSROMKey(ByVal node As Long, ByVal SROMNumber As Integer, ByVal keyNameToWrite As String, _
                             ByVal keyType As TKeyType, ByVal keyData As Object)
-        Dim canCard As QdCan = QdCan.Instance
 
         nodeID = node
         selectSROM(SROMNumber)
@@ -493,7 +491,7 @@ Public Class QDSROM
 
         Dim canCard As QdCan = QdCan.Instance
         Dim readyval As Byte = 1
-        Dim timeout As Boolean
+        Dim ready As Boolean
 
         loopTimerDone = False
         loopTimer.Interval = (10000)
@@ -505,9 +503,9 @@ Public Class QDSROM
             readyval = 1
         End Try
 
-        ' timeout is set True only when the ready bit is seen. False after the loop means the
+        ' ready is set True only when the ready bit is seen. False after the loop means the
         ' timer ended the wait.
-        timeout = False
+        ready = False
 
         ' The timer raises Elapsed on a thread of its own, so the 10-second limit holds whether or
         ' not MyDoEventsMethod pumps messages between polls.
@@ -516,12 +514,12 @@ Public Class QDSROM
             readyval = readyval And 1
 
             If readyval = 0 Then
-                timeout = True
+                ready = True
                 Exit Do
             End If
 
             ' Call our delegate process if exists... this allows runtime stuff to happen even
-            ' though QvCan is not setup to accept batch read/write commands.
+            ' though QdCan is not setup to accept batch read/write commands.
             If MyDoEventsMethod IsNot Nothing Then
                 MyDoEventsMethod()
             End If
@@ -535,7 +533,7 @@ Public Class QDSROM
         Loop
         loopTimer.Stop()
 
-        If Not timeout Then
+        If Not ready Then
             Throw New SROMException("Failed to get ready status from SROM.")
         End If
 
@@ -657,7 +655,6 @@ Public Class QDSROM
 
         Dim keyName As String
         Dim keyValue As Object
-        Dim canCard As QdCan = QdCan.Instance
 
         ' Open node and SROM
         nodeID = CType(node, Long)
@@ -688,13 +685,13 @@ Public Class QDSROM
         ' Puts bytes in "correct" byte order before writing to SROM
         ' Made for little endian systems only
 
-        Dim bytesinX As Integer
-        Dim delaybytes() As Byte
+        Dim byteIndex As Integer
+        Dim valueBytes() As Byte
 
-        delaybytes = BitConverter.GetBytes(value)
+        valueBytes = BitConverter.GetBytes(value)
 
-        For bytesinX = 0 To 3
-            bytes(bytesinX + offset) = delaybytes(3 - bytesinX)
+        For byteIndex = 0 To 3
+            bytes(byteIndex + offset) = valueBytes(3 - byteIndex)
         Next
     End Sub
 
