@@ -319,25 +319,24 @@ Partial Public Class MainFrm
 
             lblCompressorStatus.Text = "Testing compressor charge pressure..."
             MyDoEvents()
-            Dim highBoundPSI As Double
             Dim lowBoundPSI As Double
+            Dim highBoundPSI As Double
 
             ' Both branches set the same bounds. The charge test passes only for a reading
-            ' strictly above 239 and strictly below 247, and highBoundPSI holds the smaller of the
-            ' two figures.
+            ' strictly above 239 and strictly below 247.
             If CType(canUtility.ReadSDO(TCM_NODE_ID, &H6A00, 1, TCanType.S16), Int16) > 55 Then
                 'The function polls a thermometer in the TCM
                 'if block temp is over 55 degrees C 
-                highBoundPSI = 239.0
-                lowBoundPSI = 247.0
+                lowBoundPSI = 239.0
+                highBoundPSI = 247.0
             Else
                 'In March of 09 it was decided that we don't need to worry about these changes.
-                highBoundPSI = 239.0
-                lowBoundPSI = 247.0
+                lowBoundPSI = 239.0
+                highBoundPSI = 247.0
             End If
 
             ' The smaller value is passed first, so the expected text reads "239 to 247".
-            trCompressorCharge.Expected = ExpectedTextUsingRange(highBoundPSI, lowBoundPSI, "0") ' format as PSI unit
+            trCompressorCharge.Expected = ExpectedTextUsingRange(lowBoundPSI, highBoundPSI, "0") ' format as PSI unit
 
             Dim chargePressure As Single
             ' This object (node 5, &H6700, subindex 5) is read as an unsigned 16-bit value, so the
@@ -347,7 +346,7 @@ Partial Public Class MainFrm
 
 
             ' Check if pressure is within the desired range
-            If chargePressure < lowBoundPSI And chargePressure > highBoundPSI Then
+            If chargePressure < highBoundPSI And chargePressure > lowBoundPSI Then
                 trCompressorCharge.Success = TriState.True
             Else
                 trCompressorCharge.Success = TriState.False

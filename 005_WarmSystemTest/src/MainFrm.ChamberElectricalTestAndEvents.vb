@@ -452,7 +452,7 @@ Partial Public Class MainFrm
     End Sub
 
     Private Sub btnElectricalTest_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnElectricalTest.Click
-        ' Only the request is recorded here. myTimer_Tick checks the flag and runs the test
+        ' Only the request is recorded here. timerForStartingTests_Tick checks the flag and runs the test
         ' outside this click handler.
         startElectricalTest = True
         StartTimerForStartingTest()
@@ -495,7 +495,7 @@ Partial Public Class MainFrm
         requestAbort = True
     End Sub
 
-    Private Sub myTimer_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles timerForStartingTests.Tick
+    Private Sub timerForStartingTests_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles timerForStartingTests.Tick
         ' Stop the timer first so this handler runs once per request. The tests pump messages
         ' through MyDoEvents, so a running Windows Forms timer could tick again and re-enter here
         ' mid-test.
