@@ -58,7 +58,7 @@ Partial Public Class MainFrm
             End Try
             CanList.NamedItem("CRYO_MFC_DIRECT_SET").CanValue = 5000
 
-            ' 300 s matches the "5 minutes" in the status text above. Keep the two in step.
+            ' 300 s matches the "5 minutes" in the status text above.
             StartTimerForWaitingDuringTest(PumpDownTimeoutSec)
             Dim annuluspressure As Double
             Dim tankpressure As Double

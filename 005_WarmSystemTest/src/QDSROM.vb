@@ -67,7 +67,6 @@ Public Class QDSROM
     ' Entry point for deleting an individual key
     Public Sub deleteSROMKey(ByVal node As Long, ByVal SROMNumber As Integer, ByVal keyNameToDelete As String)
 
-
         nodeID = node
         selectSROM(SROMNumber)
         quickDeleteSROMKey(keyNameToDelete)
